@@ -1,0 +1,7 @@
+''' <summary>
+''' Adds no members; all behaviour comes from CDynamicSQLBase.
+''' </summary>
+Public Class CDynamicSQL
+    Inherits Library.Utils.CDynamicSQLBase
+
+End Class
