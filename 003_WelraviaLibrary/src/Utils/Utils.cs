@@ -139,6 +139,11 @@ namespace Welravia.Library.Utils
             return ret;
         }
 
+        public static bool ForceBool(object obj)
+        {
+            return ForceBool(obj, false);
+        }
+
         public static bool ForceBool(object obj, bool DefaultValue)
         {
             bool ret = false;
@@ -157,6 +162,11 @@ namespace Welravia.Library.Utils
                 ret = DefaultValue;
             }
             return ret;
+        }
+
+        public static int? ForceIntN(object obj)
+        {
+            return ForceIntN(obj, null);
         }
 
         public static int? ForceIntN(object obj, int? DefaultValue)
@@ -383,6 +393,11 @@ namespace Welravia.Library.Utils
                 }
             }
             return out_.ToString();
+        }
+
+        public static DateTime? ForceDateN(object obj)
+        {
+            return ForceDateN(obj, null);
         }
 
         public static DateTime? ForceDateN(object obj, DateTime? DefaultValue)

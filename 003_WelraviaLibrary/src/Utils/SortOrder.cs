@@ -1,0 +1,12 @@
+namespace Welravia.Library.Utils
+{
+    public enum SortOrder
+    {
+        Ascending,
+        Descending
+    }
+
+    public interface IUtilsLegacyWrapper
+    {
+    }
+}
