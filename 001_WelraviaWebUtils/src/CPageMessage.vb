@@ -16,9 +16,9 @@ Public Class CPageMessages
 
     Public Overrides Function ToString() As String
         Dim ret As New Text.StringBuilder
-        For Each msg In Me.List
+        For Each msg As cPageMessage In Me.List
             ' One line per message.
-            ret.AppendLine(CLibraryUtils.ForceString(msg))
+            ret.AppendLine(CLibraryUtils.ForceString(msg.Message))
         Next
 
         Return ret.ToString
