@@ -71,4 +71,48 @@ Public Class CUtils
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A link to the current page whose query string keeps its other values and sets the given keys.
+    ''' </summary>
+    Private Shared Function LinkWith(text As String, ParamArray keyValues() As String) As String
+        Dim request = System.Web.HttpContext.Current.Request
+        Dim query = System.Web.HttpUtility.ParseQueryString(request.QueryString.ToString())
+        For i As Integer = 0 To keyValues.Length - 1 Step 2
+            query(keyValues(i)) = keyValues(i + 1)
+        Next
+        Return "<a href=""" & System.Web.HttpUtility.HtmlAttributeEncode(request.Path & "?" & query.ToString()) & """>" & HtmlEncode(text) & "</a>"
+    End Function
+
+    ''' <summary>
+    ''' A header link that sorts group intOrderGroup by strOrderTypeId (OT + group) in the direction OA +
+    ''' group (1 or 0): the column sorted now flips its direction, another starts at its default.
+    ''' </summary>
+    Public Shared Function SortPrepareHeaderLink(intOrderGroup As Integer, strHeading As String, strOrderTypeId As String, blnIsDefault As Boolean, blnIsDefaultAsc As Boolean) As String
+        Dim request = System.Web.HttpContext.Current.Request
+        Dim current As String = request.QueryString("OT" & intOrderGroup)
+        Dim isSorted As Boolean = If(current Is Nothing, blnIsDefault, current = strOrderTypeId)
+        Dim asc As Boolean = blnIsDefaultAsc
+        If isSorted Then asc = Not CLibraryUtils.ForceBool(request.QueryString("OA" & intOrderGroup), blnIsDefaultAsc)
+        Return LinkWith(strHeading, "OT" & intOrderGroup, strOrderTypeId, "OA" & intOrderGroup, If(asc, "1", "0"))
+    End Function
+
+    ''' <summary>
+    ''' Page links (PN + group) around the current page, which is not a link, with previous and next
+    ''' where asked. Nothing where all items fit one page.
+    ''' </summary>
+    Public Shared Function BuildPageString(intOrderGroup As Integer, intCurPage As Integer, intPageSize As Integer, intNumItems As Integer, blnShowPrevNext As Boolean, intNumPageNumToShow As Integer) As String
+        Dim numPages As Integer = CInt(Math.Ceiling(intNumItems / intPageSize))
+        If numPages <= 1 Then Return ""
+        Dim key As String = "PN" & intOrderGroup
+        Dim last As Integer = Math.Min(numPages, Math.Max(1, intCurPage - intNumPageNumToShow \ 2) + intNumPageNumToShow - 1)
+        Dim first As Integer = Math.Max(1, last - intNumPageNumToShow + 1)
+        Dim ret As New Text.StringBuilder
+        If blnShowPrevNext AndAlso intCurPage > 1 Then ret.Append(LinkWith("Previous", key, CStr(intCurPage - 1)) & " ")
+        For page As Integer = first To last
+            ret.Append(If(page = intCurPage, "<span>" & page & "</span>", LinkWith(CStr(page), key, CStr(page))) & " ")
+        Next
+        If blnShowPrevNext AndAlso intCurPage < numPages Then ret.Append(LinkWith("Next", key, CStr(intCurPage + 1)))
+        Return ret.ToString().Trim()
+    End Function
+
 End Class

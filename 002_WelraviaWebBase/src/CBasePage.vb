@@ -176,20 +176,20 @@ Public Class CBasePage
         If Not TypeOf ex Is Threading.ThreadAbortException Then
             CUtils.LogMessage("USER_ERROR", ex.ToString.Replace(vbCrLf, "<br/>"), logLevel)
         End If
-        Messages.Add(New cPageMessage(ex.Message, cPageMessageType.Error))
+        Messages.Add(New cPageMessage(ex.Message, cPageMessageType.UserError))
     End Sub
 
     Public Overridable Sub AddError(ex As System.Exception)
-        AddError(ex, enLogLevel.ERR)
+        AddError(ex, enLogLevel.ErrorCondition)
     End Sub
 
     Public Sub AddMessage(ByVal strMsg As String, ByVal level As cPageMessageType)
-        ' Only Information goes to the log as USER_MSG at INF. Every other level is logged as
-        ' USER_ERROR at ERR.
-        If level = cPageMessageType.Information Then
-            CUtils.LogMessage("USER_MSG", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.INF)
+        ' Only Message goes to the log as USER_MSG at Message. Every other level is logged as
+        ' USER_ERROR at ErrorCondition.
+        If level = cPageMessageType.Message Then
+            CUtils.LogMessage("USER_MSG", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.Message)
         Else
-            CUtils.LogMessage("USER_ERROR", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.ERR)
+            CUtils.LogMessage("USER_ERROR", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.ErrorCondition)
         End If
         Messages.Add(New cPageMessage(strMsg, level))
     End Sub
@@ -199,8 +199,8 @@ Public Class CBasePage
     ''' With no level given, the message is treated, logged and shown as an error.
     ''' </summary>
     Public Sub AddMessage(ByVal strMsg As String)
-        CUtils.LogMessage("USER_ERROR", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.ERR)
-        Messages.Add(New cPageMessage(strMsg, cPageMessageType.Error))
+        CUtils.LogMessage("USER_ERROR", strMsg.Replace(vbCrLf, "<br/>"), enLogLevel.ErrorCondition)
+        Messages.Add(New cPageMessage(strMsg, cPageMessageType.UserError))
     End Sub
 
     Private Sub Page_Error(sender As Object, e As EventArgs) Handles Me.Error

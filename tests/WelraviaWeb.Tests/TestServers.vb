@@ -4,19 +4,92 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Mono's System.Web, once loaded in the AppDomain where xunit runs the tests, swaps in its web
-''' configuration system, which finds no App.config outside a web host. The tests load it first and
-''' put the client configuration system back, so that ConfigurationManager reads App.config again.
+''' configuration system, which finds no App.config outside a web host. The tests load it first, as an
+''' application at "/" in the output folder, then read App.config themselves, where a test may also
+''' change an app setting.
 ''' </summary>
 Public Class CTestConfig
-    Private Shared _done As Boolean
+    Implements Internal.IInternalConfigSystem
+
+    Private Shared _config As Configuration
+    Private Shared ReadOnly _lock As New Object
 
     Public Shared Sub Ensure()
-        If _done Then Return
-        _done = True
-        System.Web.HttpUtility.HtmlEncode("")
-        Dim client = GetType(ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem")
-        GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Activator.CreateInstance(client, True))
+        SyncLock _lock
+            If _config IsNot Nothing Then Return
+            AppDomain.CurrentDomain.SetData(".appVPath", "/")
+            AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+            System.Web.HttpUtility.HtmlEncode("")
+            _config = ConfigurationManager.OpenMappedExeConfiguration(New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}, ConfigurationUserLevel.None)
+            GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New CTestConfig())
+        End SyncLock
     End Sub
+
+    Public Function GetSection(configKey As String) As Object Implements Internal.IInternalConfigSystem.GetSection
+        If configKey <> "appSettings" Then Return _config.GetSection(configKey)
+        Dim settings As New Specialized.NameValueCollection()
+        SyncLock _lock
+            For Each item As KeyValueConfigurationElement In _config.AppSettings.Settings
+                settings(item.Key) = item.Value
+            Next
+        End SyncLock
+        Return settings
+    End Function
+
+    Public Sub RefreshConfig(sectionName As String) Implements Internal.IInternalConfigSystem.RefreshConfig
+    End Sub
+
+    Public ReadOnly Property SupportsUserConfig As Boolean Implements Internal.IInternalConfigSystem.SupportsUserConfig
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Sets (or, with Nothing, removes) an app setting for the test that needs another value.
+    ''' </summary>
+    Public Shared Sub SetAppSetting(key As String, value As String)
+        Ensure()
+        SyncLock _lock
+            _config.AppSettings.Settings.Remove(key)
+            If value IsNot Nothing Then _config.AppSettings.Settings.Add(key, value)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Makes HttpContext.Current a request of the test's own for page?query, with a user agent and,
+    ''' where asked, a session.
+    ''' </summary>
+    Public Shared Function NewContext(page As String, query As String, Optional userAgent As String = Nothing, Optional withSession As Boolean = False) As HttpContext
+        Ensure()
+        Dim context As New HttpContext(New CTestWorkerRequest(page, query, userAgent))
+        If withSession Then
+            SessionState.SessionStateUtility.AddHttpSessionStateToContext(context, New SessionState.HttpSessionStateContainer("test", New SessionState.SessionStateItemCollection(),
+                New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False))
+        End If
+        HttpContext.Current = context
+        Return context
+    End Function
+End Class
+
+Public Class CTestWorkerRequest
+    Inherits Hosting.SimpleWorkerRequest
+
+    Private ReadOnly _userAgent As String
+
+    Public Sub New(page As String, query As String, userAgent As String)
+        MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, page, query, New StringWriter())
+        _userAgent = userAgent
+    End Sub
+
+    Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+        If index = HeaderUserAgent Then Return _userAgent
+        Return MyBase.GetKnownRequestHeader(index)
+    End Function
+
+    Public Overrides Function MapPath(virtualPath As String) As String
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, virtualPath.TrimStart("/"c))
+    End Function
 End Class
 
 ''' <summary>

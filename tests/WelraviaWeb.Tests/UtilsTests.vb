@@ -6,7 +6,7 @@ Public Class UtilsTests
         CTestConfig.Ensure()
     End Sub
 
-    Private Shared Function TodaysLog() As String
+    Friend Shared Function TodaysLog() As String
         Return File.ReadAllText(Path.Combine(ConfigurationManager.AppSettings("LogFolder"), "log_" & Date.Now.ToString("yyyy-MM-dd") & ".txt"))
     End Function
 
