@@ -162,8 +162,11 @@ Public Class CDataCommon
 
     <Obsolete("Use CDataCommonV2 moving forward.")>
     Public Shared Function GetNewConnectionTx() As CConnectionTx
-        ' The current ambient transaction, or Nothing, is handed to CConnectionTx.GetConnectionTx.
-        Return CConnectionTx.GetConnectionTx(GetExistingConnectionTx)
+        ' The current ambient transaction, or Nothing, is handed to CConnectionTx.GetConnectionTx,
+        ' and the result is kept as the shared transaction that GetNewCommand joins.
+        Dim cnnTx As CConnectionTx = CConnectionTx.GetConnectionTx(GetExistingConnectionTx)
+        SetExistingConnectionTx(cnnTx)
+        Return cnnTx
 
     End Function
 

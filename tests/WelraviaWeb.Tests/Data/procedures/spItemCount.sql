@@ -1,0 +1,1 @@
+SELECT COUNT(*) AS Total FROM tblItem WHERE Name LIKE @Prefix || '%';
