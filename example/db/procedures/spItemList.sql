@@ -1,0 +1,1 @@
+SELECT ItemID, Name, Price FROM tblItem;
