@@ -138,7 +138,7 @@ namespace SqlServerStandIn
                         catch (Exception ex) when (ex is SqliteException || ex is FileNotFoundException)
                         {
                             reply = new TdsWriter();
-                            reply.Error(ex is SqliteException sqlite ? sqlite.Message : "Could not find stored procedure '" + Path.GetFileNameWithoutExtension(ex.Message.Split('\'')[1]) + "'.");
+                            reply.Error(ex.Message);
                             reply.Done(type == 0x03 ? 0xFE : 0xFD, 0x02, 0);
                         }
                         reply.Send(_stream, 0x04);
@@ -242,7 +242,9 @@ namespace SqlServerStandIn
 
             name = name.Replace("[", "").Replace("]", "");
             name = name.Substring(name.LastIndexOf('.') + 1);
-            string sql = File.ReadAllText(Path.Combine(Program.Procedures, name + ".sql"));
+            string file = Path.Combine(Program.Procedures, name + ".sql");
+            if (!File.Exists(file)) throw new FileNotFoundException("Could not find stored procedure '" + name + "'.");
+            string sql = File.ReadAllText(file);
             long affected = Execute(reply, sql, parameters, 0xFF, out Dictionary<string, object> lastRow);
             if (affected > 0) reply.Done(0xFF, 0x11, affected);
             reply.Byte(0x79).Int(0);
