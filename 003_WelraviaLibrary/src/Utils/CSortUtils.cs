@@ -144,7 +144,7 @@ namespace Welravia.Library.Utils
         public int Compare(T item1, T item2)
         {
             int? value1 = Library.Utils.CLibraryUtils.ForceIntN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null));
-            int? value2 = Library.Utils.CLibraryUtils.ForceIntN(item1.GetType().GetProperty(CompareColumn).GetValue(item2, null));
+            int? value2 = Library.Utils.CLibraryUtils.ForceIntN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null));
 
             if (value1 == null)
             {
