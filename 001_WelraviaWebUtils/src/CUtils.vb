@@ -33,8 +33,9 @@ Public Class CUtils
             If String.IsNullOrEmpty(folder) Then Return
             Directory.CreateDirectory(folder)
             Dim text As String = CLibraryUtils.ForceString(message).Replace(vbCrLf, "<br/>").Replace(vbLf, "<br/>")
-            File.AppendAllText(Path.Combine(folder, "log_" & Date.Now.ToString("yyyy-MM-dd") & ".txt"),
-                               Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & level.ToString() & vbTab & text & vbCrLf)
+            Dim now As Date = Date.Now
+            File.AppendAllText(Path.Combine(folder, "log_" & now.ToString("yyyy-MM-dd") & ".txt"),
+                               now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & level.ToString() & vbTab & text & vbCrLf)
         Catch ex As Exception
             'logging must not break the caller
         End Try
