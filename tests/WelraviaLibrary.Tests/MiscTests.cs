@@ -13,7 +13,7 @@ namespace WelraviaLibrary.Tests
         public string S { get; set; }
         public int? I { get; set; }
         public DateTime? D { get; set; }
-        public double Dbl { get; set; }
+        public double? Dbl { get; set; }
         public decimal M { get; set; }
     }
 
@@ -57,8 +57,8 @@ namespace WelraviaLibrary.Tests
             var rows = new List<CRow>
             {
                 new CRow { S = "b", I = 2, D = new DateTime(2020, 2, 1), Dbl = 2.5, },
-                new CRow { S = null, I = null, D = null, Dbl = -1 },
-                new CRow { S = "a", I = 10, D = new DateTime(2019, 1, 1), Dbl = 0.5 },
+                new CRow { S = null, I = null, D = null, Dbl = null },
+                new CRow { S = "a", I = 10, D = new DateTime(2019, 1, 1), Dbl = -1 },
             };
             CSortUtils.Sort(rows, col, order);
             return rows.Select(r => Convert.ToString(key(r))).ToList();
@@ -72,8 +72,8 @@ namespace WelraviaLibrary.Tests
             Assert.Equal(new[] { "", "2", "10" }, SortBy("I", SortOrder.Ascending, r => r.I));
             Assert.Equal(new[] { "", "10", "2" }, SortBy("I", SortOrder.Descending, r => r.I));
             Assert.Equal(new[] { "", "b", "a" }, SortBy("D", SortOrder.Descending, r => r.S));
-            Assert.Equal(new[] { "-1", "0.5", "2.5" }, SortBy("Dbl", SortOrder.Ascending, r => r.Dbl.ToString(System.Globalization.CultureInfo.InvariantCulture)));
-            Assert.Equal(new[] { "2.5", "0.5", "-1" }, SortBy("Dbl", SortOrder.Descending, r => r.Dbl.ToString(System.Globalization.CultureInfo.InvariantCulture)));
+            Assert.Equal(new[] { "", "-1", "2.5" }, SortBy("Dbl", SortOrder.Ascending, r => r.Dbl?.ToString(System.Globalization.CultureInfo.InvariantCulture)));
+            Assert.Equal(new[] { "", "2.5", "-1" }, SortBy("Dbl", SortOrder.Descending, r => r.Dbl?.ToString(System.Globalization.CultureInfo.InvariantCulture)));
             var rows = new List<CRow> { new CRow { I = 3 }, new CRow { I = 1 } };
             CSortUtils.Sort(rows, "I");
             Assert.Equal(1, rows[0].I);
@@ -163,6 +163,8 @@ namespace WelraviaLibrary.Tests
             bi = new CPowerBI { Password = null };
             Assert.StartsWith("Password is empty", bi.EmbedTile().Result.ErrorMessage);
             Assert.StartsWith("ClientId is empty", new CPowerBI { ClientId = "" }.EmbedReport().ErrorMessage);
+            var token = new Microsoft.PowerBI.Api.Models.EmbedToken { Expiration = DateTime.UtcNow.AddMinutes(90.5) };
+            Assert.Equal(90, new CEmbedConfig { EmbedToken = token }.MinutesToExpiration);
         }
     }
 }

@@ -42,6 +42,7 @@ namespace WelraviaLibrary.Tests
             Assert.Equal(9L, CLibraryUtils.ForceLng("x", 9));
             Assert.Equal(2.5, CLibraryUtils.ForceDouble(2.5f, 0));
             Assert.Equal(3.0, CLibraryUtils.ForceDoubleN("x", 3.0));
+            Assert.Null(CLibraryUtils.ForceDoubleN(null, null));
             Assert.Equal("", CLibraryUtils.ForceString(null));
             Assert.Equal("12", CLibraryUtils.ForceString(12));
             Assert.Equal(new DateTime(2020, 1, 2), CLibraryUtils.ForceDateN("2020-01-02"));
@@ -95,6 +96,7 @@ namespace WelraviaLibrary.Tests
             Assert.Null(CLibraryUtils.HtmlDecode(null));
             Assert.Equal(new[] { "Hello", "world" }, CLibraryUtils.TextToWords("Hello  world", true));
             Assert.Equal(new[] { "Hello", "  ", "world" }, CLibraryUtils.TextToWords("Hello  world"));
+            Assert.Equal(CLibraryUtils.TextToWords(""), CLibraryUtils.TextToWords(null));
             Assert.Equal(3, CLibraryUtils.StringGetSimilarity("kitten", "sitting"));
             Assert.Equal(0, CLibraryUtils.StringGetSimilarity("same", "same"));
             Assert.Equal(new DateTime(2021, 2, 28), CLibraryUtils.DateAddDaysMapped(new DateTime(2021, 1, 31), 30));
@@ -117,6 +119,8 @@ namespace WelraviaLibrary.Tests
             Assert.Equal("Inner.Count", path);
             CLibraryUtils.SetPropertyPathValue(outer, path, "5");
             Assert.Equal(5, outer.Inner.Count);
+            CLibraryUtils.SetPropertyPathValue(outer, path, "1,000");
+            Assert.Equal(1000, outer.Inner.Count);
             CLibraryUtils.SetPropertyPathValue(outer, "Title", 12);
             Assert.Equal("12", outer.Title);
 
@@ -125,6 +129,9 @@ namespace WelraviaLibrary.Tests
             var diff = CLibraryUtils.DetailedCompare(new CInner { Count = 1 }, new CInner { Count = 2 });
             Assert.Equal("Count", Assert.Single(diff).Prop);
             Assert.Empty(CLibraryUtils.DetailedCompare(new CInner { Count = 1 }, new CInner { Count = 1 }));
+            var error = Assert.Single(CLibraryUtils.DetailedCompare(new COuter { Inner = outer.Inner }, new COuter { Inner = outer.Inner, Title = "T" }));
+            Assert.Equal("Title", error.Prop);
+            Assert.Equal("error", error.valA);
 
             Assert.Equal("main.Name AS Name", CLibraryUtils.GetEntityAttributeSettings(typeof(CEPerson), "Name").DBSelectClause);
             Assert.Equal("NONE", CLibraryUtils.GetEntityAttributeSettings(typeof(CEPerson), "KeywordsCache").DBFieldName);
@@ -137,12 +144,12 @@ namespace WelraviaLibrary.Tests
             string folder = TempFolder();
             var settings = new CAppSettings { LogFolder = folder };
             CLibraryUtils.LogEntity(settings, new CEPerson { ID = 42, Name = "Ann|B" }, "people");
-            CLibraryUtils.LogEntity(settings, new CEPerson { ID = 42, Name = "Cy" }, "people");
+            CLibraryUtils.LogEntity(settings, new CEPerson { ID = 42, Name = "Cy\r\nDe" }, "people");
             string file = Path.Combine(folder, "Archives", DateTime.Now.ToString("yyyy-MM-dd"), "people", "tblPerson", "42.txt");
             string[] lines = File.ReadAllLines(file).Select(l => l.TrimEnd('\r')).ToArray();
             Assert.Equal("ID|Name|Born|KeywordsCache|DBSelectFrom|", lines[0]);
             Assert.Equal("42|Ann&#166;B|||tblPerson main|", lines[1]);
-            Assert.StartsWith("42|Cy|", lines[2]);
+            Assert.StartsWith("42|Cy&#13;&#10;De|", lines[2]);
             CLibraryUtils.LogEntity(null, new CEPerson(), "people");
         }
 

@@ -349,7 +349,7 @@ namespace Welravia.Library.Utils
         {
             get
             {
-                return (EmbedToken.Expiration - DateTime.UtcNow).Minutes;
+                return (int)(EmbedToken.Expiration - DateTime.UtcNow).TotalMinutes;
             }
         }
 

@@ -101,8 +101,8 @@ namespace Welravia.Library.Utils
         public int Compare(T item1, T item2)
         {
             // The property is looked up on each item's runtime type, so a null item throws.
-            double? value1 = Library.Utils.CLibraryUtils.ForceDouble(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), 0);
-            double? value2 = Library.Utils.CLibraryUtils.ForceDouble(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), 0);
+            double? value1 = Library.Utils.CLibraryUtils.ForceDoubleN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), null);
+            double? value2 = Library.Utils.CLibraryUtils.ForceDoubleN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), null);
 
             if (value1 == null)
             {

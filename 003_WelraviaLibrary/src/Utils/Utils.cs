@@ -259,7 +259,8 @@ namespace Welravia.Library.Utils
             float? ret = null;
             try
             {
-                ret = (float)Convert.ToDouble(obj);
+                if (obj == null) ret = DefaultValue;
+                else ret = (float)Convert.ToDouble(obj);
             }
             catch (Exception Ex)
             {
@@ -287,7 +288,8 @@ namespace Welravia.Library.Utils
             double? ret = 0;
             try
             {
-                ret = Convert.ToDouble(obj);
+                if (obj == null) ret = DefaultValue;
+                else ret = Convert.ToDouble(obj);
             }
             catch (Exception)
             {
@@ -471,7 +473,7 @@ namespace Welravia.Library.Utils
                     }
                 }
             }
-            if(prop.PropertyType.IsEnum || prop.PropertyType.IsPrimitive && prop.PropertyType.IsSubclassOf(typeof(int)))
+            if(prop.PropertyType.IsEnum || prop.PropertyType == typeof(int))
             {
                 val = ForceInt(val, 0);
             }
@@ -621,8 +623,8 @@ namespace Welravia.Library.Utils
                     {
                         string field = ForceString(item.GetValue(obj, null), "");
                         field = field.Replace("|", "&#166;");
-                        field = field.Replace("\n", "&#13;");
-                        field = field.Replace("\r", "&#10;");
+                        field = field.Replace("\n", "&#10;");
+                        field = field.Replace("\r", "&#13;");
                         retval.Append(field + "|");
                     }
                     File.AppendAllText(path, retval.ToString() + "\r\n");
@@ -771,7 +773,7 @@ namespace Welravia.Library.Utils
             strText = HtmlDecode(strText);
 
 
-            if (strText != null) { strText = strText.Replace('\u00A0', ' '); if (strText == null) { strText = ""; } }
+            if (strText == null) { strText = ""; } strText = strText.Replace('\u00A0', ' ');
 
 
 
@@ -1004,6 +1006,7 @@ namespace Welravia.Library.Utils
                     prop.Prop = p.Name;
                     prop.valA = "error";
                     prop.valB = "error";
+                    retVal.Add(prop);
                 }
 
 
