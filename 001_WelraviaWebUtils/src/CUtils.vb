@@ -23,6 +23,8 @@ Public Class CUtils
         Return str.Substring(0, maxLength)
     End Function
 
+    Private Shared ReadOnly LogLock As New Object()
+
     ''' <summary>
     ''' Appends one tab-separated line (time, level, text) to the day's file in the LogFolder app
     ''' setting. Nothing is written where it is unset, and a failure never reaches the caller.
@@ -34,8 +36,10 @@ Public Class CUtils
             Directory.CreateDirectory(folder)
             Dim text As String = CLibraryUtils.ForceString(message).Replace(vbCrLf, "<br/>").Replace(vbLf, "<br/>")
             Dim now As Date = Date.Now
-            File.AppendAllText(Path.Combine(folder, "log_" & now.ToString("yyyy-MM-dd") & ".txt"),
-                               now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & level.ToString() & vbTab & text & vbCrLf)
+            SyncLock LogLock
+                File.AppendAllText(Path.Combine(folder, "log_" & now.ToString("yyyy-MM-dd") & ".txt"),
+                                   now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & level.ToString() & vbTab & text & vbCrLf)
+            End SyncLock
         Catch ex As Exception
             'logging must not break the caller
         End Try
@@ -77,7 +81,7 @@ Public Class CUtils
     ''' </summary>
     Private Shared Function LinkWith(text As String, ParamArray keyValues() As String) As String
         Dim request = System.Web.HttpContext.Current.Request
-        Dim query = System.Web.HttpUtility.ParseQueryString(request.QueryString.ToString())
+        Dim query = System.Web.HttpUtility.ParseQueryString(request.Url.Query)
         For i As Integer = 0 To keyValues.Length - 1 Step 2
             query(keyValues(i)) = keyValues(i + 1)
         Next

@@ -74,6 +74,12 @@ Public Class UtilsTests
         Assert.Matches("^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\tMessage\tplain " & marker & "$", lines(0))
         Assert.Contains(vbTab & "ErrorCondition" & vbTab & "title " & marker & ": System.InvalidOperationException: boom", lines(1))
         Assert.EndsWith(vbTab & "SQLQUeryPerformance" & vbTab & "details " & marker & ": line1<br/>line2", lines(2))
+        Parallel.For(0, 16, Sub(t)
+                                For i As Integer = 1 To 100
+                                    CUtils.LogMessage("thread " & marker, enLogLevel.Message)
+                                Next
+                            End Sub)
+        Assert.Equal(1600, TodaysLog().Split({vbCrLf}, StringSplitOptions.None).Count(Function(l) l.EndsWith("thread " & marker)))
     End Sub
 
     <Fact>
