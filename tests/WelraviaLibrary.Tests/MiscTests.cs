@@ -154,7 +154,7 @@ namespace WelraviaLibrary.Tests
         }
 
         [Fact]
-        public void PowerBIReportsItsOwnChecksBeforeSignIn()
+        public void PowerBIChecksItsSettingsThenSignsInAndEmbedsTheFirstItem()
         {
             var bi = new CPowerBI { ClientId = "not-a-guid" };
             Assert.StartsWith("ClientId must be a Guid", bi.EmbedReport().ErrorMessage);
@@ -165,6 +165,53 @@ namespace WelraviaLibrary.Tests
             Assert.StartsWith("ClientId is empty", new CPowerBI { ClientId = "" }.EmbedReport().ErrorMessage);
             var token = new Microsoft.PowerBI.Api.Models.EmbedToken { Expiration = DateTime.UtcNow.AddMinutes(90.5) };
             Assert.Equal(90, new CEmbedConfig { EmbedToken = token }.MinutesToExpiration);
+
+            // A token endpoint and Power BI REST calls of the test's own.
+            string issued = Guid.NewGuid().ToString("N"), group = new CPowerBI().GroupId.ToString();
+            Guid report = Guid.NewGuid(), dashboard = Guid.NewGuid(), tile = Guid.NewGuid();
+            string Item(Guid id) => "{\"id\":\"" + id + "\",\"embedUrl\":\"https://embed/" + id + "\"}";
+            string List(Guid id) => "{\"value\":[" + Item(id) + "," + Item(Guid.NewGuid()) + "]}";
+            string View(Guid id) => "{\"token\":\"view-" + id + "\",\"expiration\":\"2030-01-01T00:00:00Z\"}";
+            var answers = new Dictionary<string, string>
+            {
+                { "GET groups/" + group + "/reports", List(report) },
+                { "POST groups/" + group + "/reports/" + report + "/GenerateToken", View(report) },
+                { "GET groups/" + group + "/dashboards", List(dashboard) },
+                { "GET groups/" + group + "/dashboards/" + dashboard + "/tiles", List(tile) },
+                { "POST groups/" + group + "/dashboards/" + dashboard + "/tiles/" + tile + "/GenerateToken", View(tile) }
+            };
+            string root;
+            var listener = UtilsTests.Listen(ctx =>
+            {
+                string text = new System.IO.StreamReader(ctx.Request.InputStream).ReadToEnd(), answer;
+                if (ctx.Request.Url.AbsolutePath == "/common/oauth2/token")
+                {
+                    var form = System.Web.HttpUtility.ParseQueryString(text);
+                    bool signedIn = form["grant_type"] == "password" && form["resource"] == "https://analysis.windows.net/powerbi/api"
+                        && form["client_id"] == "11111111-2222-3333-4444-555555555555" && form["username"] == "ann@local" && form["password"] == "right";
+                    ctx.Response.StatusCode = signedIn ? 200 : 400;
+                    answer = signedIn ? "{\"access_token\":\"" + issued + "\"}" : "{\"error\":\"invalid_grant\"}";
+                }
+                else if (ctx.Request.Headers["Authorization"] != "Bearer " + issued
+                    || !answers.TryGetValue(ctx.Request.HttpMethod + " " + ctx.Request.Url.AbsolutePath.Replace("/v1.0/myorg/", ""), out answer))
+                {
+                    ctx.Response.StatusCode = 401;
+                    answer = "{}";
+                }
+                byte[] bytes = System.Text.Encoding.UTF8.GetBytes(answer);
+                ctx.Response.OutputStream.Write(bytes, 0, bytes.Length);
+            }, out root);
+            try
+            {
+                bi = new CPowerBI { ApiUrl = root, AuthorityUrl = root + "common/oauth2/authorize/", ClientId = "11111111-2222-3333-4444-555555555555", Username = "ann@local", Password = "right" };
+                var embed = bi.EmbedReport();
+                Assert.Equal(new[] { report.ToString(), "https://embed/" + report, "view-" + report }, new[] { embed.Id, embed.EmbedUrl, embed.EmbedToken.Token });
+                embed = bi.EmbedTile().Result;
+                Assert.Equal(new[] { tile.ToString(), dashboard.ToString(), "https://embed/" + tile, "view-" + tile }, new[] { embed.Id, embed.DashboardId, embed.EmbedUrl, embed.EmbedToken.Token });
+                bi.Password = "wrong";
+                Assert.Contains("invalid_grant", Assert.Throws<AggregateException>(() => bi.EmbedReport()).InnerException.Message);
+            }
+            finally { listener.Stop(); }
         }
     }
 }

@@ -153,14 +153,16 @@ namespace WelraviaLibrary.Tests
             CLibraryUtils.LogEntity(null, new CEPerson(), "people");
         }
 
-        [Fact]
-        public void GetURLStatusCodeReadsTheStatusAndFollowsAFound()
+        /// <summary>
+        /// An HTTP server on 127.0.0.1 at root (ending in /) that answers each request with handler.
+        /// </summary>
+        public static HttpListener Listen(Action<HttpListenerContext> handler, out string root)
         {
             var probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
             int port = ((IPEndPoint)probe.LocalEndpoint).Port;
             probe.Stop();
-            string root = "http://127.0.0.1:" + port + "/";
+            root = "http://127.0.0.1:" + port + "/";
             var listener = new HttpListener();
             listener.Prefixes.Add(root);
             listener.Start();
@@ -170,13 +172,24 @@ namespace WelraviaLibrary.Tests
                 {
                     HttpListenerContext ctx;
                     try { ctx = listener.GetContext(); } catch { return; }
-                    string p = ctx.Request.Url.AbsolutePath;
-                    if (p == "/ok") ctx.Response.StatusCode = 200;
-                    else if (p == "/moved") { ctx.Response.StatusCode = 302; ctx.Response.RedirectLocation = root + "ok"; }
-                    else ctx.Response.StatusCode = 404;
+                    handler(ctx);
                     ctx.Response.Close();
                 }
             }) { IsBackground = true }.Start();
+            return listener;
+        }
+
+        [Fact]
+        public void GetURLStatusCodeReadsTheStatusAndFollowsAFound()
+        {
+            string root = null;
+            var listener = Listen(ctx =>
+            {
+                string p = ctx.Request.Url.AbsolutePath;
+                if (p == "/ok") ctx.Response.StatusCode = 200;
+                else if (p == "/moved") { ctx.Response.StatusCode = 302; ctx.Response.RedirectLocation = root + "ok"; }
+                else ctx.Response.StatusCode = 404;
+            }, out root);
             try
             {
                 Assert.Equal(HttpStatusCode.OK, CLibraryUtils.GetURLStatusCode(root + "ok"));
