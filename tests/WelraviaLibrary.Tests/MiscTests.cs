@@ -23,6 +23,10 @@ namespace WelraviaLibrary.Tests
         public static CTestService Instance { get { return new CTestService(); } }
         [CService(CServiceAccessLevel.Allow)]
         public string Greet([CService(defaultValue: "World")] string Name, int Times, int AuthUserID) { return Name + Times + "/" + AuthUserID; }
+        [CService(CServiceAccessLevel.Allow)]
+        public string Pick(int A) { return "one"; }
+        [CService(CServiceAccessLevel.Deny)]
+        public string Pick(int A, int B) { return "two"; }
         [CService(CServiceAccessLevel.AllowAnonymous)]
         public string Open() { return "open"; }
         public string Unmarked() { return "unmarked"; }
@@ -123,6 +127,8 @@ namespace WelraviaLibrary.Tests
 
             Assert.Equal("World2/5", router.CallGenericMethod(user, Asm, Ns, "CTestService", "Greet", "{\"Times\":2}").Data);
             Assert.Equal("Method not implemented", router.CallGenericMethod(user, Asm, Ns, "CTestService", "Missing", null).ErrorMessage);
+            Assert.Equal("one", router.CallGenericMethod(user, Asm, Ns, "CTestService", "Pick", "{\"A\":1}").Data);
+            Assert.Null(router.CallGenericMethod(user, Asm, Ns, "CTestService", "Pick", "{\"A\":1,\"B\":2}").Data);
             Assert.Equal(enCEServiceErrorType.NotImplemented, router.CallGenericMethod(user, Asm, Ns, "CTestService", "Unmarked", null).ErrorType);
             var row = router.CallGenericMethod(user, Asm, Ns, "CTestService", "Row", null);
             Assert.True(row.IsSerialized);
@@ -208,6 +214,8 @@ namespace WelraviaLibrary.Tests
                 Assert.Equal(new[] { report.ToString(), "https://embed/" + report, "view-" + report }, new[] { embed.Id, embed.EmbedUrl, embed.EmbedToken.Token });
                 embed = bi.EmbedTile().Result;
                 Assert.Equal(new[] { tile.ToString(), dashboard.ToString(), "https://embed/" + tile, "view-" + tile }, new[] { embed.Id, embed.DashboardId, embed.EmbedUrl, embed.EmbedToken.Token });
+                answers["GET groups/" + group + "/dashboards/" + dashboard + "/tiles"] = "{\"value\":[]}";
+                Assert.Equal("Dashboard has no tiles.", bi.EmbedTile().Result.ErrorMessage);
                 bi.Password = "wrong";
                 Assert.Contains("invalid_grant", Assert.Throws<AggregateException>(() => bi.EmbedReport()).InnerException.Message);
             }

@@ -12,7 +12,7 @@ using Xunit;
 
 namespace WelraviaLibrary.Tests
 {
-    public class CInner { public int Count { get; set; } }
+    public class CInner { public int Count { get; set; } public string Note; }
     public class COuter { public CInner Inner { get; set; } = new CInner(); public string Title { get; set; } }
     public class CAppSettingsEx : CAppSettings { public int Extra { get; set; } }
 
@@ -40,7 +40,10 @@ namespace WelraviaLibrary.Tests
             Assert.Null(CLibraryUtils.ForceIntN("x"));
             Assert.Equal((short)1, CLibraryUtils.ForceShort("70000", 1));
             Assert.Equal(9L, CLibraryUtils.ForceLng("x", 9));
+            Assert.Equal(9L, CLibraryUtils.ForceLng(null, 9));
             Assert.Equal(2.5, CLibraryUtils.ForceDouble(2.5f, 0));
+            Assert.Equal(1.5, CLibraryUtils.ForceDouble(null, 1.5));
+            Assert.Equal(1.5f, CLibraryUtils.ForceFloat(null, 1.5f));
             Assert.Equal(3.0, CLibraryUtils.ForceDoubleN("x", 3.0));
             Assert.Null(CLibraryUtils.ForceDoubleN(null, null));
             Assert.Equal("", CLibraryUtils.ForceString(null));
@@ -129,9 +132,11 @@ namespace WelraviaLibrary.Tests
             var diff = CLibraryUtils.DetailedCompare(new CInner { Count = 1 }, new CInner { Count = 2 });
             Assert.Equal("Count", Assert.Single(diff).Prop);
             Assert.Empty(CLibraryUtils.DetailedCompare(new CInner { Count = 1 }, new CInner { Count = 1 }));
-            var error = Assert.Single(CLibraryUtils.DetailedCompare(new COuter { Inner = outer.Inner }, new COuter { Inner = outer.Inner, Title = "T" }));
-            Assert.Equal("Title", error.Prop);
-            Assert.Equal("error", error.valA);
+            Assert.Equal("Note", Assert.Single(CLibraryUtils.DetailedCompare(new CInner(), new CInner { Note = "n" })).Prop);
+            var missing = Assert.Single(CLibraryUtils.DetailedCompare(new COuter { Inner = outer.Inner }, new COuter { Inner = outer.Inner, Title = "T" }));
+            Assert.Equal("Title", missing.Prop);
+            Assert.Null(missing.valA);
+            Assert.Equal("T", missing.valB);
 
             Assert.Equal("main.Name AS Name", CLibraryUtils.GetEntityAttributeSettings(typeof(CEPerson), "Name").DBSelectClause);
             Assert.Equal("NONE", CLibraryUtils.GetEntityAttributeSettings(typeof(CEPerson), "KeywordsCache").DBFieldName);
@@ -195,6 +200,7 @@ namespace WelraviaLibrary.Tests
                 Assert.Equal(HttpStatusCode.OK, CLibraryUtils.GetURLStatusCode(root + "ok"));
                 Assert.Equal(HttpStatusCode.NotFound, CLibraryUtils.GetURLStatusCode(root + "gone"));
                 Assert.Equal((HttpStatusCode)1200, CLibraryUtils.GetURLStatusCode(root + "moved"));
+                Assert.False(ServicePointManager.SecurityProtocol.HasFlag(SecurityProtocolType.Ssl3));
             }
             finally { listener.Stop(); }
         }

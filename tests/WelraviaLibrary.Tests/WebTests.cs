@@ -117,14 +117,28 @@ namespace WelraviaLibrary.Tests
             Assert.True(CFile.DownloadFile(context, path, "text/plain", 0));
             Assert.Equal(206, context.Response.StatusCode);
             Assert.Equal("fghij", request.Text);
-            Assert.Equal(" bytes 15-19/20", request.Sent["Content-Range"]);
+            Assert.Equal("bytes 15-19/20", request.Sent["Content-Range"]);
+
+            request = new CTestWorkerRequest();
+            request.Headers["Range"] = "bytes=0-3";
+            context = CTestWorkerRequest.Context(request);
+            Assert.True(CFile.DownloadFile(context, path, "text/plain", 0));
+            Assert.Equal("0123", request.Text);
+            Assert.Equal("bytes 0-3/20", request.Sent["Content-Range"]);
 
             request.Headers["Range"] = "bytes=20-";
-            Assert.False(CFile.DownloadFile(CTestWorkerRequest.Context(request), path, "text/plain", 0));
-            request.Headers["If-Range"] = "\"old\"";
             context = CTestWorkerRequest.Context(request);
             Assert.False(CFile.DownloadFile(context, path, "text/plain", 0));
-            Assert.Equal(412, context.Response.StatusCode);
+            Assert.Equal(416, context.Response.StatusCode);
+            request = new CTestWorkerRequest();
+            request.Headers["Range"] = "bytes=5-";
+            request.Headers["If-Range"] = "\"old\"";
+            context = CTestWorkerRequest.Context(request);
+            var watch = System.Diagnostics.Stopwatch.StartNew();
+            Assert.True(CFile.DownloadFile(context, path, "text/plain", 20480));
+            Assert.InRange(watch.ElapsedMilliseconds, 450, 5000);
+            Assert.Equal(200, context.Response.StatusCode);
+            Assert.Equal("0123456789abcdefghij", request.Text);
             context = CTestWorkerRequest.Context(new CTestWorkerRequest());
             Assert.False(CFile.DownloadFile(context, path + ".missing", "text/plain", 0));
             Assert.Equal(404, context.Response.StatusCode);
@@ -139,7 +153,8 @@ namespace WelraviaLibrary.Tests
             string path = SampleFile();
             foreach (var item in new[] { Tuple.Create((string)null, 200, "0123456789abcdefghij", "bytes 0-19/20"),
                                          Tuple.Create("bytes=5-9", 206, "56789", "bytes 5-9/20"),
-                                         Tuple.Create("bytes=-4", 206, "ghij", "bytes 16-19/20") })
+                                         Tuple.Create("bytes=-4", 206, "ghij", "bytes 16-19/20"),
+                                         Tuple.Create("bytes=-50", 206, "0123456789abcdefghij", "bytes 0-19/20") })
             {
                 var request = new CTestWorkerRequest();
                 if (item.Item1 != null) request.Headers["Range"] = item.Item1;
@@ -149,6 +164,7 @@ namespace WelraviaLibrary.Tests
                 Assert.Equal(item.Item2, context.Response.StatusCode);
                 Assert.Equal(item.Item3, request.Text);
                 Assert.Equal(item.Item4, request.Sent["Content-Range"]);
+                Assert.Equal("bytes", request.Sent["Accept-Ranges"]);
             }
             foreach (string range in new[] { "bytes=25-30", "bytes=0-1,4-5" })
             {

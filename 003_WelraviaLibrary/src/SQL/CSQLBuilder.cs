@@ -65,7 +65,8 @@ namespace Welravia.Library.SQL
 
         public void AddWithStatement(String name, String statement)
         {
-            _previousStatements.Add("WITH " + name + " AS (" + statement + ")");
+            //Later named subqueries join the first WITH as a comma-separated list.
+            _previousStatements.Add((_previousStatements.Any(s => s.StartsWith("WITH ")) ? ", " : "WITH ") + name + " AS (" + statement + ")");
         }
 
         public override string ToString()

@@ -434,10 +434,12 @@ namespace Welravia.Library.ServiceRouter
         private Boolean HasAccessToMethod(CServiceProps InternalProps, System.Reflection.MethodInfo Method, CObjectCache ObjectCache)
         {
             Boolean? access = null;
+            //Overloads differ in access, so the cache is kept per signature.
+            String methodKey = Method.ToString();
 
-            if (ObjectCache.Methods.ContainsKey(Method.Name))
+            if (ObjectCache.Methods.ContainsKey(methodKey))
             {
-                access = ObjectCache.Methods[Method.Name].AllowAccess;
+                access = ObjectCache.Methods[methodKey].AllowAccess;
             }
 
             if (access == null)
@@ -450,32 +452,32 @@ namespace Welravia.Library.ServiceRouter
                     CServiceAttribute csAttr = (CServiceAttribute)attrs[0];
 
                     //Create cache on method & store allowed access for the method
-                    if (!ObjectCache.Methods.ContainsKey(Method.Name))
-                        ObjectCache.Methods.Add(Method.Name, new CMethodCache());
+                    if (!ObjectCache.Methods.ContainsKey(methodKey))
+                        ObjectCache.Methods.Add(methodKey, new CMethodCache());
 
                     if (csAttr.AccessLevel == CServiceAccessLevel.Allow)
                     {
                         access = true;
 
-                        ObjectCache.Methods[Method.Name].UserBasedAccess = false;
-                        ObjectCache.Methods[Method.Name].AllowAnonymousAccess = false;
+                        ObjectCache.Methods[methodKey].UserBasedAccess = false;
+                        ObjectCache.Methods[methodKey].AllowAnonymousAccess = false;
                     }
                     else if (csAttr.AccessLevel == CServiceAccessLevel.AllowAnonymous)
                     {
                         access = true;
-                        ObjectCache.Methods[Method.Name].AllowAnonymousAccess = true;
+                        ObjectCache.Methods[methodKey].AllowAnonymousAccess = true;
                     }
                     else if (csAttr.AccessLevel == CServiceAccessLevel.Deny)
                     {
                         access = false;
 
-                        ObjectCache.Methods[Method.Name].UserBasedAccess = false;
-                        ObjectCache.Methods[Method.Name].AllowAnonymousAccess = false;
+                        ObjectCache.Methods[methodKey].UserBasedAccess = false;
+                        ObjectCache.Methods[methodKey].AllowAnonymousAccess = false;
                     }
                     else
                     {
                         access = false;
-                        ObjectCache.Methods[Method.Name].AllowAnonymousAccess = false;
+                        ObjectCache.Methods[methodKey].AllowAnonymousAccess = false;
                     }
 
                     //Allow to set a value that can modify access
@@ -483,16 +485,16 @@ namespace Welravia.Library.ServiceRouter
                     {
                         if (csAttr.CanModify == true)
                         {
-                            ObjectCache.Methods[Method.Name].CanModify = true;
+                            ObjectCache.Methods[methodKey].CanModify = true;
                         }
                     }
 
-                    ObjectCache.Methods[Method.Name].UserBasedAccess = false;
-                    ObjectCache.Methods[Method.Name].AllowAccess = access;
+                    ObjectCache.Methods[methodKey].UserBasedAccess = false;
+                    ObjectCache.Methods[methodKey].AllowAccess = access;
                     if (csAttr.AccessLevel == CServiceAccessLevel.AllowBasedOnModulePermission)
                     {
-                        ObjectCache.Methods[Method.Name].ModuleID = csAttr.ModuleID;
-                        ObjectCache.Methods[Method.Name].UserBasedAccess = true;
+                        ObjectCache.Methods[methodKey].ModuleID = csAttr.ModuleID;
+                        ObjectCache.Methods[methodKey].UserBasedAccess = true;
                     }
                 }
             }
@@ -502,22 +504,22 @@ namespace Welravia.Library.ServiceRouter
 
             if (InternalProps.AuthUserID > 0)
             {
-                if (ObjectCache.Methods.ContainsKey(Method.Name) && ObjectCache.Methods[Method.Name].UserBasedAccess != null && ObjectCache.Methods[Method.Name].UserBasedAccess.Value == true)
+                if (ObjectCache.Methods.ContainsKey(methodKey) && ObjectCache.Methods[methodKey].UserBasedAccess != null && ObjectCache.Methods[methodKey].UserBasedAccess.Value == true)
                 {
                     Boolean allowedPermission = false;
 
-                    if (ObjectCache.Methods[Method.Name].ModuleID > 0)
+                    if (ObjectCache.Methods[methodKey].ModuleID > 0)
                     {
-                        if (ObjectCache.Methods[Method.Name].CanModify)
+                        if (ObjectCache.Methods[methodKey].CanModify)
                         {
                             if (InternalProps.PermissionProvider.ModulePermission(
-                                     (CEntityBase)InternalProps.AuthUser, ObjectCache.Methods[Method.Name].ModuleID).CanEdit)
+                                     (CEntityBase)InternalProps.AuthUser, ObjectCache.Methods[methodKey].ModuleID).CanEdit)
                                 allowedPermission = true;
                         }
                         else
                         {
                             if (InternalProps.PermissionProvider.ModulePermission(
-                                    (CEntityBase)InternalProps.AuthUser, ObjectCache.Methods[Method.Name].ModuleID).CanView)
+                                    (CEntityBase)InternalProps.AuthUser, ObjectCache.Methods[methodKey].ModuleID).CanView)
                                 allowedPermission = true;
                         }
                     }
@@ -537,7 +539,7 @@ namespace Welravia.Library.ServiceRouter
             {
                 // Visitor, not authenicated user.
 
-                if (ObjectCache.Methods.ContainsKey(Method.Name) && ObjectCache.Methods[Method.Name].AllowAnonymousAccess != null && ObjectCache.Methods[Method.Name].AllowAnonymousAccess == true)
+                if (ObjectCache.Methods.ContainsKey(methodKey) && ObjectCache.Methods[methodKey].AllowAnonymousAccess != null && ObjectCache.Methods[methodKey].AllowAnonymousAccess == true)
                 {
                     allowed = true;
                 }
@@ -552,11 +554,12 @@ namespace Welravia.Library.ServiceRouter
         private object GetMethodDefaultParam(System.Reflection.MethodInfo Method, System.Reflection.ParameterInfo Param, CObjectCache ObjectCache)
         {
             object res = null;
+            String methodKey = Method.ToString();
 
             //Check if we already hvae a cached value.
-            if (ObjectCache.Methods.ContainsKey(Method.Name) && ObjectCache.Methods[Method.Name].Defaults.ContainsKey(Param.Name))
+            if (ObjectCache.Methods.ContainsKey(methodKey) && ObjectCache.Methods[methodKey].Defaults.ContainsKey(Param.Name))
             {
-                res = ObjectCache.Methods[Method.Name].Defaults[Param.Name];
+                res = ObjectCache.Methods[methodKey].Defaults[Param.Name];
                 return res;
             }
             //We dont in cache check object
@@ -573,14 +576,14 @@ namespace Welravia.Library.ServiceRouter
             }
 
             //Store our cached item.
-            if (!ObjectCache.Methods.ContainsKey(Method.Name))
+            if (!ObjectCache.Methods.ContainsKey(methodKey))
             {
-                ObjectCache.Methods.Add(Method.Name, new CMethodCache());
+                ObjectCache.Methods.Add(methodKey, new CMethodCache());
             }
 
-            if (!ObjectCache.Methods[Method.Name].Defaults.ContainsKey(Param.Name))
+            if (!ObjectCache.Methods[methodKey].Defaults.ContainsKey(Param.Name))
             {
-                ObjectCache.Methods[Method.Name].Defaults[Param.Name] = res;
+                ObjectCache.Methods[methodKey].Defaults[Param.Name] = res;
             }
             return res;
         }

@@ -12,6 +12,9 @@ namespace Welravia.Library.Utils
 {
     public class CDynamicSQLBase
     {
+        //Dates are written in ISO 8601, which SQL Server reads the same under any language setting.
+        private const string SQLDateFormat = "{0:yyyy-MM-ddTHH:mm:ss.fff}";
+
         //--------------------------------------------------------------------------------------------------------------------------------------------
         public static string SQLList(params object[] paramArray)
         {
@@ -137,7 +140,7 @@ namespace Welravia.Library.Utils
                                     }
                                     else if (myObj is DateTime)
                                     {
-                                        sb.Append("'" + string.Format("{0:MMM dd, yyyy hh:mm tt}", ((DateTime)myObj)) + "'");
+                                        sb.Append("'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, ((DateTime)myObj)) + "'");
                                     }
                                     else if (myObj is Enum)
                                     {
@@ -174,7 +177,12 @@ namespace Welravia.Library.Utils
                             }
                             else
                             {
-                                sb.Append(" " + ExpressionGetValue(me, quoted) + " ");
+                                //A value read through a captured object is written as the constant values above.
+                                object myVal = ExpressionGetValue(me, quoted);
+                                if (myVal is DateTime) myVal = "'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, myVal) + "'";
+                                else if (myVal is Boolean) myVal = (Boolean)myVal ? 1 : 0;
+                                else if (myVal is Enum) myVal = CLibraryUtils.ForceInt(myVal);
+                                sb.Append(" " + myVal + " ");
                                 myexp = null;
                             }
                             break;
@@ -243,9 +251,9 @@ namespace Welravia.Library.Utils
                                 string myVal = GetSQLFromExpression(mce.Arguments[1], quoted);
                                 if (myVal.Length > 0)
                                 {
-                                    if (myVal == "#")
+                                    if (myVal == "#" || myVal == "'#'")
                                     {
-                                        sb.Append(GetSQLFromExpression(mce.Arguments[0], quoted) + " IN (1,2,3,4,5,6,7,8,9,0)");
+                                        sb.Append(GetSQLFromExpression(mce.Arguments[0], quoted) + " LIKE '[0-9]%'");
                                     }
                                     else
                                     {
@@ -263,7 +271,7 @@ namespace Welravia.Library.Utils
                                 if ((MethodValue is DateTime) || (MethodValue is String))
                                 {
                                     if (mce.Method.Name != "SQLDataList")
-                                    { sb.Append(" '" + (MethodValue is DateTime ? string.Format("{0:MMM dd, yyyy hh:mm tt}", ((DateTime)MethodValue)) : CLibraryUtils.ForceString(MethodValue).Replace("'", "''")) + "' "); }
+                                    { sb.Append(" '" + (MethodValue is DateTime ? string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, ((DateTime)MethodValue)) : CLibraryUtils.ForceString(MethodValue).Replace("'", "''")) + "' "); }
                                     else
                                     { sb.Append(" " + MethodValue + " "); }
                                 }
@@ -297,6 +305,12 @@ namespace Welravia.Library.Utils
 
                             string Op = (myexp.NodeType == ExpressionType.Equal ? "=" : (myexp.NodeType == ExpressionType.GreaterThan ? ">" : (myexp.NodeType == ExpressionType.GreaterThanOrEqual ? ">=" : (myexp.NodeType == ExpressionType.LessThan ? "<" : (myexp.NodeType == ExpressionType.LessThanOrEqual ? "<=" : (myexp.NodeType == ExpressionType.NotEqual ? "<>" : " INVALID_OPERATOR"))))));
                             string RightVal = GetSQLFromExpression(((BinaryExpression)myexp).Right, quoted);
+
+                            //A null value is written empty: SQL compares with it through IS NULL.
+                            if (RightVal.Trim().Length == 0 && (myexp.NodeType == ExpressionType.Equal || myexp.NodeType == ExpressionType.NotEqual))
+                            {
+                                Op = (myexp.NodeType == ExpressionType.Equal ? " IS NULL" : " IS NOT NULL");
+                            }
 
                             if (RightVal.Trim() == "0")
                             {

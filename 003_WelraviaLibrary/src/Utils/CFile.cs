@@ -25,7 +25,7 @@ namespace Welravia.Library.Utils
                 length = size;
                 context.Response.Clear();
                 context.Response.ClearHeaders();
-                context.Response.AddHeader("Accept-Ranges", "0-" + size);
+                context.Response.AddHeader("Accept-Ranges", "bytes");
                 context.Response.ContentType = mimeType;
 
                 string FileName = Path.GetFileName(fullpath);
@@ -51,8 +51,8 @@ namespace Welravia.Library.Utils
                     // And make sure to get the end byte if spesified
                     if (range.StartsWith("-"))
                     {
-                        // The n-number of the last bytes is requested
-                        anotherStart = size - Convert.ToInt64(range.Substring(1));
+                        // The n-number of the last bytes is requested, at most the whole file
+                        anotherStart = Math.Max(0, size - Convert.ToInt64(range.Substring(1)));
                     }
                     else
                     {
@@ -112,8 +112,10 @@ namespace Welravia.Library.Utils
                 FileStream myFile = new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                 BinaryReader reader = new BinaryReader(myFile);
                 long fileLength = myFile.Length;
+                long endBytes = fileLength - 1;
 
-                int sleep = 10;
+                //milliseconds to wait after each pack so that speed (bytes a second) is kept; 0 sends at once
+                int sleep = speed > 0 ? (int)Math.Floor(1000.0 * packSize / speed) + 1 : 0;
 
                 string lastUpdateTiemStr = File.GetLastWriteTimeUtc(filePath).ToString("r");
                 string eTag = HttpUtility.UrlEncode(fileName, System.Text.Encoding.UTF8) + lastUpdateTiemStr;
@@ -121,14 +123,16 @@ namespace Welravia.Library.Utils
                 if (myFile.Length > Int32.MaxValue)
                 {
                     httpContext.Response.StatusCode = (int)HttpStatusCode.RequestEntityTooLarge;
+                    reader.Close();
                     return false;
                 }
 
+                bool useRange = httpContext.Request.Headers["Range"] != null;
                 if (httpContext.Request.Headers["If-Range"] != null &&
                     httpContext.Request.Headers["If-Range"].Replace("\"", "") != eTag)
                 {
-                    httpContext.Response.StatusCode = (int)HttpStatusCode.PreconditionFailed;
-                    return false;
+                    //the client's copy is out of date: send the whole file
+                    useRange = false;
                 }
 
                 try
@@ -149,34 +153,39 @@ namespace Welravia.Library.Utils
                     httpContext.Response.ContentEncoding = Encoding.UTF8;
 
                     //Range of file
-                    if (httpContext.Request.Headers["Range"] != null)
+                    if (useRange)
                     {
                         httpContext.Response.StatusCode = (int)HttpStatusCode.PartialContent;
-                        startBytes = Convert.ToInt64(httpContext.Request.Headers["Range"].Split(new char[] { '=', '-' })[1]);
-                        if (startBytes < 0 || startBytes >= fileLength)
+                        string[] range = httpContext.Request.Headers["Range"].Split(new char[] { '=', '-' });
+                        startBytes = Convert.ToInt64(range[1]);
+                        long end;
+                        if (range.Length > 2 && Int64.TryParse(range[2], out end))
+                            endBytes = Math.Min(end, fileLength - 1);
+                        if (startBytes < 0 || startBytes >= fileLength || endBytes < startBytes)
                         {
                             //out of safe range
+                            httpContext.Response.StatusCode = (int)HttpStatusCode.RequestedRangeNotSatisfiable;
                             return false;
                         }
                     }
 
-                    httpContext.Response.AddHeader("Content-Length", (fileLength - startBytes).ToString());
+                    httpContext.Response.AddHeader("Content-Length", (endBytes - startBytes + 1).ToString());
 
-                    if (startBytes > 0)
+                    if (useRange)
                     {
                         httpContext.Response.AddHeader("Content-Range",
-                            string.Format(" bytes {0}-{1}/{2}", startBytes, fileLength - 1, fileLength));
+                            string.Format("bytes {0}-{1}/{2}", startBytes, endBytes, fileLength));
                     }
 
                     //set read pointer to Range
                     reader.BaseStream.Seek(startBytes, SeekOrigin.Begin);
 
                     //send
-                    int maxCount = (int)Math.Ceiling((fileLength - startBytes + 0.0) / packSize); //division include demical, should be ceiled to int, or will cause extra empty pack
+                    int maxCount = (int)Math.Ceiling((endBytes - startBytes + 1.0) / packSize); //division include demical, should be ceiled to int, or will cause extra empty pack
 
                     for (int i = 0; i < maxCount && httpContext.Response.IsClientConnected; i++)
                     {
-                        httpContext.Response.BinaryWrite(reader.ReadBytes(packSize));
+                        httpContext.Response.BinaryWrite(reader.ReadBytes((int)Math.Min(packSize, endBytes + 1 - reader.BaseStream.Position)));
                         httpContext.Response.Flush();
                         if (sleep > 1) Thread.Sleep(sleep);
                     }

@@ -257,6 +257,15 @@ namespace Welravia.Library.Utils
 
                 Tile tile = tiles.Value.FirstOrDefault();
 
+                // No tiles on the first dashboard.
+                if (tile == null)
+                {
+                    return new CEmbedConfig
+                    {
+                        ErrorMessage = "Dashboard has no tiles."
+                    };
+                }
+
                 // Generate Embed Token.
                 var generateTokenRequestParameters = new GenerateTokenRequest(TokenAccessLevel.View);
                 // A tile token needs both the dashboard id and the tile id, which is why

@@ -231,7 +231,8 @@ namespace Welravia.Library.Utils
             long ret = 0;
             try
             {
-                ret = Convert.ToInt64(obj);
+                if (obj == null) ret = DefaultValue;
+                else ret = Convert.ToInt64(obj);
             }
             catch (Exception Ex)
             {
@@ -245,7 +246,8 @@ namespace Welravia.Library.Utils
             float ret = 0;
             try
             {
-                ret = (float)Convert.ToDouble(obj);
+                if (obj == null) ret = DefaultValue;
+                else ret = (float)Convert.ToDouble(obj);
             }
             catch (Exception Ex)
             {
@@ -274,7 +276,8 @@ namespace Welravia.Library.Utils
             double ret = 0;
             try
             {
-                ret = Convert.ToDouble(obj);
+                if (obj == null) ret = DefaultValue;
+                else ret = Convert.ToDouble(obj);
             }
             catch (Exception Ex)
             {
@@ -926,7 +929,7 @@ namespace Welravia.Library.Utils
 
         public static System.Net.HttpStatusCode GetURLStatusCode(string url)
         {
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Ssl3 | SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
 
             System.Net.HttpStatusCode returnStatus = 0;
 
@@ -984,7 +987,7 @@ namespace Welravia.Library.Utils
                 prop.Prop = f.Name;
                 prop.valA = f.GetValue(val1);
                 prop.valB = f.GetValue(val2);
-                if (!prop.valA.Equals(prop.valB))
+                if (!object.Equals(prop.valA, prop.valB))
                     retVal.Add(prop);
 
             }
@@ -997,7 +1000,7 @@ namespace Welravia.Library.Utils
                     prop.Prop = p.Name;
                     prop.valA = p.GetValue(val1);
                     prop.valB = p.GetValue(val2);
-                    if (!prop.valA.Equals(prop.valB))
+                    if (!object.Equals(prop.valA, prop.valB))
                         retVal.Add(prop);
                 }
                 catch(Exception ex)
