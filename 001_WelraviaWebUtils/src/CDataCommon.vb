@@ -74,12 +74,14 @@ Public Class CDataCommon
     <Obsolete("Use CDataCommonV2 moving forward.")>
     Public Shared Sub SetExistingConnectionTx(ByVal cnnTx As CConnectionTx)
         If UsePrivateCacheManager Then
-
-            If _privateCNNTx.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId) = False Then
-                _privateCNNTx.Add(Threading.Thread.CurrentThread.ManagedThreadId, cnnTx)
-            Else
-                _privateCNNTx(Threading.Thread.CurrentThread.ManagedThreadId) = cnnTx
-            End If
+            ' Threads share the one dictionary, so each reads and writes it in turn.
+            SyncLock _privateCNNTx
+                If _privateCNNTx.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId) = False Then
+                    _privateCNNTx.Add(Threading.Thread.CurrentThread.ManagedThreadId, cnnTx)
+                Else
+                    _privateCNNTx(Threading.Thread.CurrentThread.ManagedThreadId) = cnnTx
+                End If
+            End SyncLock
         Else
 
             Try
@@ -108,11 +110,13 @@ Public Class CDataCommon
             ' The private cache is keyed by managed thread id, not by request. An entry stays
             ' until the same thread overwrites it.
             If UsePrivateCacheManager Then
-                If _privateCNNTx.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId) = False Then
-                    cnnTx = Nothing
-                Else
-                    cnnTx = _privateCNNTx(Threading.Thread.CurrentThread.ManagedThreadId)
-                End If
+                SyncLock _privateCNNTx
+                    If _privateCNNTx.ContainsKey(Threading.Thread.CurrentThread.ManagedThreadId) = False Then
+                        cnnTx = Nothing
+                    Else
+                        cnnTx = _privateCNNTx(Threading.Thread.CurrentThread.ManagedThreadId)
+                    End If
+                End SyncLock
                 Return cnnTx
 
             End If
@@ -266,19 +270,21 @@ Public Class CDataCommon
         If PerformanceLoggingMode > 0 AndAlso command IsNot Nothing Then
             ' Logging turns itself off once MaxLogginSessionMinutes have passed since the mode
             ' last changed. Counter modes e-mail their report before the counters are reset.
-            If Math.Abs(DateDiff(DateInterval.Minute, _PerformanceLoggingModeChangedOn, Date.Now)) > MaxLogginSessionMinutes Then
-                If PerformanceLoggingMode = enSQLPerformanceLog.Counter OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
-                    'send a report with the counters and then reset them
-                    Stats.SendEmailReport()
-                    Stats.EnableStats = False
-                    Stats.Reset()
-                End If
+            SyncLock Stats
+                If Math.Abs(DateDiff(DateInterval.Minute, _PerformanceLoggingModeChangedOn, Date.Now)) > MaxLogginSessionMinutes Then
+                    If PerformanceLoggingMode = enSQLPerformanceLog.Counter OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
+                        'send a report with the counters and then reset them
+                        Stats.SendEmailReport()
+                        Stats.EnableStats = False
+                        Stats.Reset()
+                    End If
 
-                ' This goes through the property setter, which also resets and disables Stats when
-                ' the new mode is 0.
-                PerformanceLoggingMode = enSQLPerformanceLog.None
-                Exit Sub
-            End If
+                    ' This goes through the property setter, which also resets and disables Stats when
+                    ' the new mode is 0.
+                    PerformanceLoggingMode = enSQLPerformanceLog.None
+                    Exit Sub
+                End If
+            End SyncLock
 
             If PerformanceLoggingMode = enSQLPerformanceLog.LogFile OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
                 If command.CommandType = CommandType.StoredProcedure Then
@@ -354,6 +360,7 @@ Public Class CDataCommon
     Public Shared Function ExecuteSafeDataReader(Of itemType)(ByVal command As SqlClient.SqlCommand, ByVal populator As Func(Of CSafeDataReader, itemType)) As itemType
         Dim da As New SqlClient.SqlDataAdapter(command)
         Dim ds As New System.Data.DataSet
+        Dim sr As CSafeDataReader = Nothing
 
         Try
             Dim sw As Stopwatch = Stopwatch.StartNew()
@@ -362,7 +369,7 @@ Public Class CDataCommon
 
             If command.Connection.State <> ConnectionState.Open Then command.Connection.Open()
 
-            Dim sr As New CSafeDataReader(command.ExecuteReader)
+            sr = New CSafeDataReader(command.ExecuteReader)
             ' The populator runs while the reader is open. It must read everything it needs before
             ' returning, because the connection and reader are closed afterwards.
             Dim res As itemType = populator(sr)
@@ -374,6 +381,8 @@ Public Class CDataCommon
 
             Return res
         Catch ex As Exception
+            ' A shared transaction keeps its connection open, so the reader is closed here.
+            If sr IsNot Nothing Then sr.Close()
             If command.Transaction Is Nothing Then CloseExistingConnection(command.Connection)
             RecordPerformanceLog(command, "ExecuteSafeDataReader", "Error|" & ex.Message)
             command.Dispose()
@@ -389,6 +398,7 @@ Public Class CDataCommon
     Public Shared Function ExecuteDataReader(Of itemType)(ByVal command As SqlClient.SqlCommand, ByVal populator As Func(Of SqlClient.SqlDataReader, itemType)) As itemType
         Dim da As New SqlClient.SqlDataAdapter(command)
         Dim ds As New System.Data.DataSet
+        Dim dr As SqlClient.SqlDataReader = Nothing
 
         Try
             Dim sw As Stopwatch = Stopwatch.StartNew()
@@ -397,7 +407,7 @@ Public Class CDataCommon
 
             If command.Connection.State <> ConnectionState.Open Then command.Connection.Open()
 
-            Dim dr As SqlClient.SqlDataReader = command.ExecuteReader
+            dr = command.ExecuteReader
             Dim res As itemType = populator(dr)
             If command.Transaction Is Nothing Then CloseExistingConnection(command.Connection)
 
@@ -407,6 +417,7 @@ Public Class CDataCommon
 
             Return res
         Catch ex As Exception
+            If dr IsNot Nothing Then dr.Close()
             If command.Transaction Is Nothing Then CloseExistingConnection(command.Connection)
             RecordPerformanceLog(command, "ExecuteDataReader", "Error|" & ex.Message)
             command.Dispose()

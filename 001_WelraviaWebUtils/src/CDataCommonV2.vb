@@ -155,7 +155,7 @@ Public Class CDataCommonV2
 			' Results go into a table named "table".
 			da.Fill(ds, "table")
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteDataSet", "Done", sw1.ElapsedTicks)
+			RecordPerformanceLog(command, "ExecuteDataSet", "Done", sw1.Elapsed.Ticks)
 			command.Dispose()
 			Return ds
 		Catch ex As Exception
@@ -184,17 +184,20 @@ Public Class CDataCommonV2
 			' On session expiry this reports the counters, switches logging to None and returns,
 			' so this call is neither logged nor passed to SystemMonitor. DateDiff counts minute
 			' boundaries crossed, not whole minutes elapsed.
-			If Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, _PerformanceLoggingModeChangedOn, Date.Now)) > MaxLogginSessionMinutes Then
-				If PerformanceLoggingMode = enSQLPerformanceLog.Counter OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
-					Stats.SendEmailReport()
-					Stats.EnableStats = False
-					Stats.Reset()
+			' One thread at a time ends a session, so the report is sent once.
+			SyncLock Stats
+				If Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, _PerformanceLoggingModeChangedOn, Date.Now)) > MaxLogginSessionMinutes Then
+					If PerformanceLoggingMode = enSQLPerformanceLog.Counter OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
+						Stats.SendEmailReport()
+						Stats.EnableStats = False
+						Stats.Reset()
 
+					End If
+					' Going through the property also resets and disables the stats.
+					PerformanceLoggingMode = enSQLPerformanceLog.None
+					Return
 				End If
-				' Going through the property also resets and disables the stats.
-				PerformanceLoggingMode = enSQLPerformanceLog.None
-				Return
-			End If
+			End SyncLock
 
 			'log every single details
 			If PerformanceLoggingMode = enSQLPerformanceLog.LogFile OrElse PerformanceLoggingMode = enSQLPerformanceLog.LogFilePlusCounter Then
@@ -236,8 +239,9 @@ Public Class CDataCommonV2
 
 		If SystemMonitor IsNot Nothing Then
 			If msg = "Done" Then
-				' 10000L makes the product a Long, so large thresholds don't overflow Integer. For
-				' example, a 500 ms threshold compares against 5,000,000 ticks.
+				' timeTaken is in TimeSpan ticks (10,000 a millisecond). 10000L makes the product a Long,
+				' so large thresholds don't overflow Integer. For example, a 500 ms threshold compares
+				' against 5,000,000 ticks.
 				If QueryMonitorThresholdInMilliseconds > 0 AndAlso timeTaken > 10000L * QueryMonitorThresholdInMilliseconds Then
 					SystemMonitor.Invoke("SQL-Execution", command.CommandText, timeTaken / 10000, Nothing)
 				End If
@@ -270,7 +274,7 @@ Public Class CDataCommonV2
 			End If
 			da.Fill(ds, tblName)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteAppendDataSet", "Done", sw1.ElapsedTicks)
+			RecordPerformanceLog(command, "ExecuteAppendDataSet", "Done", sw1.Elapsed.Ticks)
 			command.Dispose()
 			Return ds
 		Catch ex As Exception
@@ -301,7 +305,7 @@ Public Class CDataCommonV2
 			' it returns.
 			Dim ret As itemType = populator(wrapper)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.ElapsedTicks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
 			command.Dispose()
 			wrapper.Close()
 			Return ret
@@ -334,7 +338,7 @@ Public Class CDataCommonV2
 			' it returns.
 			Dim ret As itemType = populator(dr)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.ElapsedTicks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
 			command.Dispose()
 			dr.Close()
 			Return ret
@@ -363,7 +367,7 @@ Public Class CDataCommonV2
 			' If the procedure uses SET NOCOUNT ON, this returns -1 rather than a row count.
 			Dim ret As Integer = command.ExecuteNonQuery
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.ElapsedTicks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
 			command.Dispose()
 			Return ret
 		Catch ex As Exception

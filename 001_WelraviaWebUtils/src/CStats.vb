@@ -50,29 +50,32 @@ Public Class CStats
     Public Sub AddStat(key As String, timeTaken As Long)
 
         Try
-            If EnableStats = False Then Return
-            If Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, _EnableChangeDate, Date.Now)) > TimeLimitMinutes Then
-                ' Set through the field so the change date is kept. The hit that triggers expiry
-                ' is dropped.
-                _EnableStats = False
-                SendEmailReport()
-                Reset()
-                Return
-            End If
+            ' Requests add at the same time, so each takes its turn with the dictionary.
+            SyncLock Me
+                If EnableStats = False Then Return
+                If Math.Abs(DateDiff(Microsoft.VisualBasic.DateInterval.Minute, _EnableChangeDate, Date.Now)) > TimeLimitMinutes Then
+                    ' Set through the field so the change date is kept. The hit that triggers expiry
+                    ' is dropped.
+                    _EnableStats = False
+                    SendEmailReport()
+                    Reset()
+                    Return
+                End If
 
-            If Me.ContainsKey(key) = False Then
-                Me.Add(key, New CStat With {.DateAdded = Date.Now})
-            End If
+                If Me.ContainsKey(key) = False Then
+                    Me.Add(key, New CStat With {.DateAdded = Date.Now})
+                End If
 
-            With Me(key)
-                .DateLastHit = Date.Now
-                .NumHits += 1
+                With Me(key)
+                    .DateLastHit = Date.Now
+                    .NumHits += 1
 
-                ' Running mean: an average of 100 over 3 hits plus a new 200 gives (100*3+200)/4 =
-                ' 125. An untimed hit still counts in NumHits and later weighs as the current
-                ' average.
-                If timeTaken >= 0 Then .AvgTime = (.AvgTime * (.NumHits - 1.0F) + timeTaken) / .NumHits
-            End With
+                    ' Running mean: an average of 100 over 3 hits plus a new 200 gives (100*3+200)/4 =
+                    ' 125. An untimed hit still counts in NumHits and later weighs as the current
+                    ' average.
+                    If timeTaken >= 0 Then .AvgTime = (.AvgTime * (.NumHits - 1.0F) + timeTaken) / .NumHits
+                End With
+            End SyncLock
         Catch ex As Exception
             'can't do much.not critical
         End Try
@@ -84,7 +87,9 @@ Public Class CStats
 
     Public Sub Reset()
 
-        Me.Clear()
+        SyncLock Me
+            Me.Clear()
+        End SyncLock
     End Sub
 
     Public Sub SendEmailReport()

@@ -50,6 +50,37 @@ Public Class UtilsTests
     End Sub
 
     <Fact>
+    Public Sub PrivateCacheKeepsEachThreadsTransaction()
+        CDataCommon.UsePrivateCacheManager = True
+        Try
+            Dim wrong As Integer = 0
+            ' Rounds of threads that start at once, each setting and reading its own transaction.
+            For round = 1 To 5
+                Dim start As New ManualResetEvent(False)
+                Dim threads = Enumerable.Range(0, 100).Select(Function(i) New Thread(
+                    Sub()
+                        Dim own As New CConnectionTx()
+                        start.WaitOne()
+                        For n = 1 To 100
+                            Try
+                                CDataCommon.SetExistingConnectionTx(own)
+                                If CDataCommon.GetExistingConnectionTx() IsNot own Then Interlocked.Increment(wrong)
+                            Catch ex As Exception
+                                Interlocked.Increment(wrong)
+                            End Try
+                        Next
+                    End Sub)).ToList()
+                threads.ForEach(Sub(t) t.Start())
+                start.Set()
+                threads.ForEach(Sub(t) t.Join())
+            Next
+            Assert.Equal(0, wrong)
+        Finally
+            CDataCommon.UsePrivateCacheManager = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PageMessagesEncodeOnAddAndListTheirTexts()
         Dim messages As New CPageMessages()
         Dim first As New cPageMessage("<b>Saved</b>", cPageMessageType.Message)
