@@ -132,23 +132,23 @@ namespace Welravia.Library.Entities
                 foreach (System.Reflection.PropertyInfo pInfo in typeof(T).GetProperties())
                 {
                     //First get attribute of field
-                    CAttributeFieldSetting cAtterSetting = null;
+                    CAttributeFieldSetting fieldSetting = null;
                     foreach (var attr in pInfo.GetCustomAttributes(false))
                     {
                         if (attr is CAttributeFieldSetting)
                         {
-                            cAtterSetting = (CAttributeFieldSetting)attr;
+                            fieldSetting = (CAttributeFieldSetting)attr;
                             break;
                         }
                     }
 
-                    if (cAtterSetting != null)
+                    if (fieldSetting != null)
                     {
                         if (!firstLine)
                         {
                             sb.Append(",");
                         }
-                        sb.AppendLine(cAtterSetting.DBSelectClause);
+                        sb.AppendLine(fieldSetting.DBSelectClause);
                         firstLine = false;
                     }
                 }

@@ -22,7 +22,7 @@ namespace Welravia.Library.SQL
         private List<String> _previousStatements = new List<string>();
         private List<String> _whereClauses = new List<string>();
         private List<String> _orderClauses = new List<string>();
-        private List<String> _selectClaues = new List<string>();
+        private List<String> _selectClauses = new List<string>();
         private List<String> _joins = new List<string>();
 
         #endregion Variables
@@ -45,7 +45,7 @@ namespace Welravia.Library.SQL
 
         public void AddSelect(String select)
         {
-            _selectClaues.Add(select);
+            _selectClauses.Add(select);
         }
 
         public void AddOrder(String order)
@@ -81,14 +81,14 @@ namespace Welravia.Library.SQL
 
             sb.Append("SELECT ");
             //Add the select clauses
-            if (_selectClaues.Count == 0)
+            if (_selectClauses.Count == 0)
             {
                 sb.Append("* ");
             }
             else
             {
                 bool first = true;
-                foreach(String sc in _selectClaues)
+                foreach(String sc in _selectClauses)
                 {
                     if(first)
                     {

@@ -383,12 +383,12 @@ namespace Welravia.Library.ServiceRouter
                     var prop = type.GetProperty("Instance", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.Public);
                     if (prop == null)
                     {
-                        var prop1 = type.GetMethod("Instance");
-                        if (prop1 == null)
+                        var instanceMethod = type.GetMethod("Instance");
+                        if (instanceMethod == null)
                         {
                             throw new NotImplementedException("Instance property not implemented by the object.");
                         }
-                        res.Object = prop1.Invoke(null, new object[] { });
+                        res.Object = instanceMethod.Invoke(null, new object[] { });
                     }
                     else
                     {

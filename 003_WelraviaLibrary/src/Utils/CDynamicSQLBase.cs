@@ -105,8 +105,7 @@ namespace Welravia.Library.Utils
                             myexp = ((UnaryExpression)myexp).Operand;
                             break;
                         case ExpressionType.MemberAccess:
-                            MemberExpression me = null;
-                            me = ((MemberExpression)myexp);
+                            MemberExpression me = (MemberExpression)myexp;
                             if (me.Member.MemberType != MemberTypes.Property && me.Member.MemberType != MemberTypes.Field)
                             {
                                 throw new InvalidOperationException("The member '" + me.Member.Name + "' is a " + me.Member.MemberType.ToString() + " but a Property or Field is expected.");
@@ -116,8 +115,7 @@ namespace Welravia.Library.Utils
                                 ConstantExpression ce = (ConstantExpression)me.Expression;
                                 if (ce.Value is IQuery)
                                 {
-                                    IQuery iq = ((IQuery)(ce.Value));
-                                    sb.Append(iq.ToSQL());
+                                    sb.Append(((IQuery)ce.Value).ToSQL());
                                     myexp = null;
                                 }
                                 else
@@ -140,7 +138,7 @@ namespace Welravia.Library.Utils
                                     }
                                     else if (myObj is DateTime)
                                     {
-                                        sb.Append("'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, ((DateTime)myObj)) + "'");
+                                        sb.Append("'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, myObj) + "'");
                                     }
                                     else if (myObj is Enum)
                                     {
@@ -271,7 +269,7 @@ namespace Welravia.Library.Utils
                                 if ((MethodValue is DateTime) || (MethodValue is String))
                                 {
                                     if (mce.Method.Name != "SQLDataList")
-                                    { sb.Append(" '" + (MethodValue is DateTime ? string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, ((DateTime)MethodValue)) : CLibraryUtils.ForceString(MethodValue).Replace("'", "''")) + "' "); }
+                                    { sb.Append(" '" + (MethodValue is DateTime ? string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, MethodValue) : CLibraryUtils.ForceString(MethodValue).Replace("'", "''")) + "' "); }
                                     else
                                     { sb.Append(" " + MethodValue + " "); }
                                 }
@@ -334,7 +332,7 @@ namespace Welravia.Library.Utils
                             ConstantExpression myval = (ConstantExpression)myexp;
                             if (myval.Value is string)
                             {
-                                sb.Append("'" + CLibraryUtils.ForceString(((ConstantExpression)myexp).Value).Replace("'", "''") + "'");
+                                sb.Append("'" + CLibraryUtils.ForceString(myval.Value).Replace("'", "''") + "'");
                             }
                             else if (myval.Value is Boolean)
                             {
@@ -349,7 +347,7 @@ namespace Welravia.Library.Utils
                             }
                             else
                             {
-                                sb.Append(CLibraryUtils.ForceString(((ConstantExpression)myexp).Value));
+                                sb.Append(CLibraryUtils.ForceString(myval.Value));
                             }
                             myexp = null;
                             break;

@@ -59,7 +59,7 @@ namespace Welravia.Library.Utils
                         arr_split = range.Split(new char[] { Convert.ToChar("-") });
                         anotherStart = Convert.ToInt64(arr_split[0]);
                         long temp = 0;
-                        anotherEnd = (arr_split.Length > 1 && Int64.TryParse(arr_split[1].ToString(), out temp)) ? Convert.ToInt64(arr_split[1]) : size;
+                        anotherEnd = (arr_split.Length > 1 && Int64.TryParse(arr_split[1], out temp)) ? temp : size;
                     }
                     /* Check the range and make sure it's treated according to the specs.
                      * http://www.w3.org/Protocols/rfc2616/rfc2616-sec14.html
@@ -117,8 +117,8 @@ namespace Welravia.Library.Utils
                 //milliseconds to wait after each pack so that speed (bytes a second) is kept; 0 sends at once
                 int sleep = speed > 0 ? (int)Math.Floor(1000.0 * packSize / speed) + 1 : 0;
 
-                string lastUpdateTiemStr = File.GetLastWriteTimeUtc(filePath).ToString("r");
-                string eTag = HttpUtility.UrlEncode(fileName, System.Text.Encoding.UTF8) + lastUpdateTiemStr;
+                string lastUpdateTimeStr = File.GetLastWriteTimeUtc(filePath).ToString("r");
+                string eTag = HttpUtility.UrlEncode(fileName, System.Text.Encoding.UTF8) + lastUpdateTimeStr;
 
                 if (myFile.Length > Int32.MaxValue)
                 {
@@ -145,7 +145,7 @@ namespace Welravia.Library.Utils
                     httpContext.Response.Buffer = false;  //for big file, use no cache to save server RAM
                     httpContext.Response.AddHeader("Accept-Ranges", "bytes");
                     httpContext.Response.AppendHeader("ETag", "\"" + eTag + "\"");
-                    httpContext.Response.AppendHeader("Last-Modified", lastUpdateTiemStr);
+                    httpContext.Response.AppendHeader("Last-Modified", lastUpdateTimeStr);
                     httpContext.Response.ContentType = mimeType;
                     httpContext.Response.AddHeader("Content-Disposition", "inline;filename=" +
                         HttpUtility.UrlEncode(fileName, System.Text.Encoding.UTF8).Replace("+", "%20"));//fileName for save as dialog

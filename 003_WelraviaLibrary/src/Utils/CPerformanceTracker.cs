@@ -19,7 +19,7 @@ namespace Welravia.Library.Utils
             StringBuilder Returned = new StringBuilder();
             foreach (KeyValuePair<string, CTrackerData> KeyVal in _tracker)
             {
-                Returned.AppendLine(KeyVal.Key + ", Time(ticks): " + KeyVal.Value.TotalTicks + ", Time(seconds): " + (Math.Round(KeyVal.Value.TotalTicks / 10000000.0, 2)) + ", #: " + KeyVal.Value.NumUsed);
+                Returned.AppendLine(KeyVal.Key + ", Time(ticks): " + KeyVal.Value.TotalTicks + ", Time(seconds): " + (Math.Round(KeyVal.Value.TotalTicks / (double)TimeSpan.TicksPerSecond, 2)) + ", #: " + KeyVal.Value.NumUsed);
             }
 
             return Returned.ToString();

@@ -6,7 +6,6 @@ using Microsoft.IdentityModel.Clients.ActiveDirectory;
 using Microsoft.PowerBI.Api;
 using Microsoft.PowerBI.Api.Models;
 using Microsoft.Rest;
-using Welravia.Library.Utils;
 
 namespace Welravia.Library.Utils
 {
@@ -247,9 +246,6 @@ namespace Welravia.Library.Utils
                 // are never searched.
                 Dashboard dashboard = dashboards.Value.FirstOrDefault();
 
-                #endregion
-                #region Get Tile
-                
                 #endregion
 
                 // Get a list of tiles.

@@ -101,8 +101,8 @@ namespace Welravia.Library.Utils
         public int Compare(T item1, T item2)
         {
             // The property is looked up on each item's runtime type, so a null item throws.
-            double? value1 = Library.Utils.CLibraryUtils.ForceDoubleN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), null);
-            double? value2 = Library.Utils.CLibraryUtils.ForceDoubleN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), null);
+            double? value1 = CLibraryUtils.ForceDoubleN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), null);
+            double? value2 = CLibraryUtils.ForceDoubleN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), null);
 
             if (value1 == null)
             {
@@ -143,8 +143,8 @@ namespace Welravia.Library.Utils
 
         public int Compare(T item1, T item2)
         {
-            int? value1 = Library.Utils.CLibraryUtils.ForceIntN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null));
-            int? value2 = Library.Utils.CLibraryUtils.ForceIntN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null));
+            int? value1 = CLibraryUtils.ForceIntN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null));
+            int? value2 = CLibraryUtils.ForceIntN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null));
 
             if (value1 == null)
             {
@@ -186,8 +186,8 @@ namespace Welravia.Library.Utils
 
         public int Compare(T item1, T item2)
         {
-            string value1 = Library.Utils.CLibraryUtils.ForceString(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), null);
-            string value2 = Library.Utils.CLibraryUtils.ForceString(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), null);
+            string value1 = CLibraryUtils.ForceString(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null), null);
+            string value2 = CLibraryUtils.ForceString(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null), null);
 
             if (value1 == null)
             {
@@ -228,8 +228,8 @@ namespace Welravia.Library.Utils
 
         public int Compare(T item1, T item2)
         {
-            DateTime? value1 = Library.Utils.CLibraryUtils.ForceDateN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null));
-            DateTime? value2 = Library.Utils.CLibraryUtils.ForceDateN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null));
+            DateTime? value1 = CLibraryUtils.ForceDateN(item1.GetType().GetProperty(CompareColumn).GetValue(item1, null));
+            DateTime? value2 = CLibraryUtils.ForceDateN(item2.GetType().GetProperty(CompareColumn).GetValue(item2, null));
 
             if (value1 == null)
             {

@@ -150,7 +150,7 @@ namespace Welravia.Library.Utils
             int IntTest = 0;
             try
             {
-                if (obj == null) ret = Convert.ToBoolean(DefaultValue);
+                if (obj == null) ret = DefaultValue;
                 else if (int.TryParse(obj.ToString(), out IntTest))
                 {
                     ret = Convert.ToBoolean(int.Parse(obj.ToString()));
@@ -807,7 +807,7 @@ namespace Welravia.Library.Utils
 
 
             //Search for words in the text
-            MatchCollection MatchAll = Regex.Matches(strText, "(" + (char)32 + "+)|(\n)+|([^ \n]+)");
+            MatchCollection MatchAll = Regex.Matches(strText, "( +)|(\n)+|([^ \n]+)");
             foreach (Match M in MatchAll)
             {
                 //What did we find
