@@ -62,7 +62,6 @@ Public Class CDataCommon
     End Property
     <Obsolete("Use CDataCommonV2 moving forward.")>
     Public Shared Function GetNewConnection() As SqlClient.SqlConnection
-        Static _cnn As SqlClient.SqlConnection
         Dim cnnTx = GetExistingConnectionTx()
         If cnnTx Is Nothing Then
 
@@ -358,8 +357,6 @@ Public Class CDataCommon
 
     <Obsolete("Use CDataCommonV2 moving forward.")>
     Public Shared Function ExecuteSafeDataReader(Of itemType)(ByVal command As SqlClient.SqlCommand, ByVal populator As Func(Of CSafeDataReader, itemType)) As itemType
-        Dim da As New SqlClient.SqlDataAdapter(command)
-        Dim ds As New System.Data.DataSet
         Dim sr As CSafeDataReader = Nothing
 
         Try
@@ -396,8 +393,6 @@ Public Class CDataCommon
 
     <Obsolete("Use CDataCommonV2 moving forward.")>
     Public Shared Function ExecuteDataReader(Of itemType)(ByVal command As SqlClient.SqlCommand, ByVal populator As Func(Of SqlClient.SqlDataReader, itemType)) As itemType
-        Dim da As New SqlClient.SqlDataAdapter(command)
-        Dim ds As New System.Data.DataSet
         Dim dr As SqlClient.SqlDataReader = Nothing
 
         Try

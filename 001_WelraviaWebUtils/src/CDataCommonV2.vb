@@ -97,8 +97,6 @@ Public Class CDataCommonV2
 	''' </summary>
 	Public Shared QueryMonitorThresholdInMilliseconds As Integer = 0
 
-	Private Shared _cnn As SqlConnection
-
 	''' <summary>
 	''' cnn must not be Nothing. The Execute methods call this in both the try and the finally
 	''' blocks, so a connection is closed and disposed twice, which SqlConnection tolerates.
@@ -146,7 +144,7 @@ Public Class CDataCommonV2
 		Dim ds As New DataSet
 
 		Try
-			Dim sw1 As Stopwatch = Stopwatch.StartNew
+			Dim sw As Stopwatch = Stopwatch.StartNew
 			RecordPerformanceLog(command, "ExecuteDataSet", "Enter")
 
 			If (command.Connection.State <> ConnectionState.Open) Then
@@ -155,7 +153,7 @@ Public Class CDataCommonV2
 			' Results go into a table named "table".
 			da.Fill(ds, "table")
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteDataSet", "Done", sw1.Elapsed.Ticks)
+			RecordPerformanceLog(command, "ExecuteDataSet", "Done", sw.Elapsed.Ticks)
 			command.Dispose()
 			Return ds
 		Catch ex As Exception
@@ -239,17 +237,16 @@ Public Class CDataCommonV2
 
 		If SystemMonitor IsNot Nothing Then
 			If msg = "Done" Then
-				' timeTaken is in TimeSpan ticks (10,000 a millisecond). 10000L makes the product a Long,
-				' so large thresholds don't overflow Integer. For example, a 500 ms threshold compares
-				' against 5,000,000 ticks.
-				If QueryMonitorThresholdInMilliseconds > 0 AndAlso timeTaken > 10000L * QueryMonitorThresholdInMilliseconds Then
-					SystemMonitor.Invoke("SQL-Execution", command.CommandText, timeTaken / 10000, Nothing)
+				' timeTaken is in TimeSpan ticks. TicksPerMillisecond is a Long, so large thresholds don't
+				' overflow Integer. For example, a 500 ms threshold compares against 5,000,000 ticks.
+				If QueryMonitorThresholdInMilliseconds > 0 AndAlso timeTaken > TimeSpan.TicksPerMillisecond * QueryMonitorThresholdInMilliseconds Then
+					SystemMonitor.Invoke("SQL-Execution", command.CommandText, timeTaken / TimeSpan.TicksPerMillisecond, Nothing)
 				End If
 			Else
 				If msg.StartsWith("Error|") Then
 					' Error calls carry the default timeTaken of -1, so the value passed is
 					' -0.0001.
-					SystemMonitor.Invoke("SQL-Error", command.CommandText, timeTaken / 10000, msg)
+					SystemMonitor.Invoke("SQL-Error", command.CommandText, timeTaken / TimeSpan.TicksPerMillisecond, msg)
 				End If
 
 			End If
@@ -266,7 +263,7 @@ Public Class CDataCommonV2
 
 		Try
 
-			Dim sw1 As Stopwatch = Stopwatch.StartNew
+			Dim sw As Stopwatch = Stopwatch.StartNew
 			RecordPerformanceLog(command, "ExecuteAppendDataSet", "Enter")
 
 			If (command.Connection.State <> ConnectionState.Open) Then
@@ -274,7 +271,7 @@ Public Class CDataCommonV2
 			End If
 			da.Fill(ds, tblName)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteAppendDataSet", "Done", sw1.Elapsed.Ticks)
+			RecordPerformanceLog(command, "ExecuteAppendDataSet", "Done", sw.Elapsed.Ticks)
 			command.Dispose()
 			Return ds
 		Catch ex As Exception
@@ -289,12 +286,10 @@ Public Class CDataCommonV2
 	End Function
 
 	Public Shared Function ExecuteSafeDataReader(Of itemType)(command As SqlCommand, populator As Func(Of CSafeDataReader, itemType)) As itemType
-		Dim da As New SqlDataAdapter(command)
-		Dim ds As New DataSet
 		Dim wrapper As CSafeDataReader
 
 		Try
-			Dim sw1 As Stopwatch = Stopwatch.StartNew
+			Dim sw As Stopwatch = Stopwatch.StartNew
 			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Enter")
 
 			If (command.Connection.State <> ConnectionState.Open) Then
@@ -305,7 +300,7 @@ Public Class CDataCommonV2
 			' it returns.
 			Dim ret As itemType = populator(wrapper)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw.Elapsed.Ticks)
 			command.Dispose()
 			wrapper.Close()
 			Return ret
@@ -322,12 +317,10 @@ Public Class CDataCommonV2
 	End Function
 
 	Public Shared Function ExecuteDataReader(Of itemType)(command As SqlCommand, populator As Func(Of SqlDataReader, itemType)) As itemType
-		Dim da As New SqlDataAdapter(command)
-		Dim ds As New DataSet
 		Dim dr As SqlDataReader
 
 		Try
-			Dim sw1 As Stopwatch = Stopwatch.StartNew
+			Dim sw As Stopwatch = Stopwatch.StartNew
 			RecordPerformanceLog(command, "ExecuteDataReader", "Enter")
 
 			If (command.Connection.State <> ConnectionState.Open) Then
@@ -338,7 +331,7 @@ Public Class CDataCommonV2
 			' it returns.
 			Dim ret As itemType = populator(dr)
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw.Elapsed.Ticks)
 			command.Dispose()
 			dr.Close()
 			Return ret
@@ -358,7 +351,7 @@ Public Class CDataCommonV2
 	Public Shared Function ExecuteNonQuery(command As SqlCommand) As Integer
 
 		Try
-			Dim sw1 As Stopwatch = Stopwatch.StartNew
+			Dim sw As Stopwatch = Stopwatch.StartNew
 			RecordPerformanceLog(command, "ExecuteNonQuery", "Enter")
 
 			If (command.Connection.State <> ConnectionState.Open) Then
@@ -367,7 +360,7 @@ Public Class CDataCommonV2
 			' If the procedure uses SET NOCOUNT ON, this returns -1 rather than a row count.
 			Dim ret As Integer = command.ExecuteNonQuery
 			CloseConnection(command.Connection)
-			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw1.Elapsed.Ticks)
+			RecordPerformanceLog(command, "ExecuteSafeDataReader", "Done", sw.Elapsed.Ticks)
 			command.Dispose()
 			Return ret
 		Catch ex As Exception

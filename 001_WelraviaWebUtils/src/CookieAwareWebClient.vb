@@ -19,7 +19,6 @@ Public Class CookieAwareWebClient
             If lastPage IsNot Nothing Then
                 httpRequest.Referer = lastPage
             End If
-            httpRequest = Nothing
         End If
         ' Recorded even for non-HTTP requests, so the next HTTP request sends it as Referer.
         lastPage = address.ToString()
