@@ -261,17 +261,17 @@ Public Class CBasePage
         Return CLibraryUtils.ForceString(Request.QueryString("OT" & intOrderGroup), strDefaultOrderType)
     End Function
 
-    Public Function SortGetOrderTypeInt(intOrderGroup As Integer, strDefaultOrderType As Integer) As Integer
-        Return CLibraryUtils.ForceInt(Request.QueryString("OT" & intOrderGroup), strDefaultOrderType)
+    Public Function SortGetOrderTypeInt(intOrderGroup As Integer, intDefaultOrderType As Integer) As Integer
+        Return CLibraryUtils.ForceInt(Request.QueryString("OT" & intOrderGroup), intDefaultOrderType)
     End Function
 
     Public Function SortGetOrderAsc(intOrderGroup As Integer, blnIsDefaultAsc As Boolean) As Boolean
         Return CLibraryUtils.ForceBool(Request.QueryString("OA" & intOrderGroup), blnIsDefaultAsc)
     End Function
 
-    Public Function SortPrepareHeaderLink(intOrderGroup As Integer, strHeading As String, strOrderTypeId As Integer, blnIsDefault As Boolean, blnIsDefaultAsc As Boolean) As String
+    Public Function SortPrepareHeaderLink(intOrderGroup As Integer, strHeading As String, intOrderTypeId As Integer, blnIsDefault As Boolean, blnIsDefaultAsc As Boolean) As String
         ' The numeric order type is passed on as a string, with "0" as the fallback.
-        Return CUtils.SortPrepareHeaderLink(intOrderGroup, strHeading, CLibraryUtils.ForceString(strOrderTypeId, "0"), blnIsDefault, blnIsDefaultAsc)
+        Return CUtils.SortPrepareHeaderLink(intOrderGroup, strHeading, CLibraryUtils.ForceString(intOrderTypeId, "0"), blnIsDefault, blnIsDefaultAsc)
 
     End Function
 
