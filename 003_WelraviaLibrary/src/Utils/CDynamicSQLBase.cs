@@ -120,34 +120,7 @@ namespace Welravia.Library.Utils
                                 }
                                 else
                                 {
-                                    object myObj = ExpressionGetValue(me, quoted);
-                                    if (myObj is String)
-                                    {
-                                        sb.Append(myObj);
-                                    }
-                                    else if (myObj is Boolean)
-                                    {
-                                        if (CLibraryUtils.ForceBool(myObj))
-                                        {
-                                            sb.Append("1");
-                                        }
-                                        else
-                                        {
-                                            sb.Append("0");
-                                        }
-                                    }
-                                    else if (myObj is DateTime)
-                                    {
-                                        sb.Append("'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, myObj) + "'");
-                                    }
-                                    else if (myObj is Enum)
-                                    {
-                                        sb.Append(CLibraryUtils.ForceInt(myObj));
-                                    }
-                                    else
-                                    {
-                                        sb.Append(CLibraryUtils.ForceString(myObj));
-                                    }
+                                    AppendSQLValue(sb, ExpressionGetValue(me, quoted));
                                     myexp = null;
                                 }
                             }
@@ -176,11 +149,9 @@ namespace Welravia.Library.Utils
                             else
                             {
                                 //A value read through a captured object is written as the constant values above.
-                                object myVal = ExpressionGetValue(me, quoted);
-                                if (myVal is DateTime) myVal = "'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, myVal) + "'";
-                                else if (myVal is Boolean) myVal = (Boolean)myVal ? 1 : 0;
-                                else if (myVal is Enum) myVal = CLibraryUtils.ForceInt(myVal);
-                                sb.Append(" " + myVal + " ");
+                                sb.Append(" ");
+                                AppendSQLValue(sb, ExpressionGetValue(me, quoted));
+                                sb.Append(" ");
                                 myexp = null;
                             }
                             break;
@@ -382,6 +353,39 @@ namespace Welravia.Library.Utils
             }
             return sb.ToString();
 
+        }
+
+        //--------------------------------------------------------------------------------------------------------------------------------------------
+        //Writes a member's value: strings as ExpressionGetValue gives them, bools as 1/0, dates quoted, enums as numbers.
+        private static void AppendSQLValue(StringBuilder sb, object myObj)
+        {
+            if (myObj is String)
+            {
+                sb.Append(myObj);
+            }
+            else if (myObj is Boolean)
+            {
+                if (CLibraryUtils.ForceBool(myObj))
+                {
+                    sb.Append("1");
+                }
+                else
+                {
+                    sb.Append("0");
+                }
+            }
+            else if (myObj is DateTime)
+            {
+                sb.Append("'" + string.Format(System.Globalization.CultureInfo.InvariantCulture, SQLDateFormat, myObj) + "'");
+            }
+            else if (myObj is Enum)
+            {
+                sb.Append(CLibraryUtils.ForceInt(myObj));
+            }
+            else
+            {
+                sb.Append(CLibraryUtils.ForceString(myObj));
+            }
         }
 
         //--------------------------------------------------------------------------------------------------------------------------------------------
